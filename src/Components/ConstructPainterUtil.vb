@@ -30,7 +30,7 @@ Namespace Components
             SetupMeshEdgePipelineAttributes(iAttributes)
             iPipeline.DrawObject(iMeshObject)
         End Sub
-        Public Shared Sub RenderBoxCorners(ByVal dp As RMA.Rhino.MRhinoDisplayPipeline, ByVal box As RMA.OpenNURBS.OnBox)
+        Public Shared Sub RenderBoxCorners(ByVal dp As RMA.Rhino.MRhinoDisplayPipeline, ByVal box As OnBox)
             If box Is Nothing Then Return
             Dim diag As RMA.OpenNURBS.On3dVector = box.Diagonal
             ' Tick length is a tenth of the thinnest box side, e.g. a 10 x 4 x 2 box gives

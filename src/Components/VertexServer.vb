@@ -52,12 +52,12 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
 		Dim yBound() As Double = New Double() {Double.MaxValue, Double.MinValue}
 		Dim zBound() As Double = New Double() {Double.MaxValue, Double.MinValue}
 		For whrV As Int32 = 0 To Me.Count - 1
-			xBound(0) = Math.Min(xBound(0), Me.m_T(whrV).X)
-			xBound(1) = Math.Max(xBound(1), Me.m_T(whrV).X)
-			yBound(0) = Math.Min(yBound(0), Me.m_T(whrV).Y)
-			yBound(1) = Math.Max(yBound(1), Me.m_T(whrV).Y)
-			zBound(0) = Math.Min(zBound(0), Me.m_T(whrV).Z)
-			zBound(1) = Math.Max(zBound(1), Me.m_T(whrV).Z)
+			xBound(0) = System.Math.Min(xBound(0), Me.m_T(whrV).X)
+			xBound(1) = System.Math.Max(xBound(1), Me.m_T(whrV).X)
+			yBound(0) = System.Math.Min(yBound(0), Me.m_T(whrV).Y)
+			yBound(1) = System.Math.Max(yBound(1), Me.m_T(whrV).Y)
+			zBound(0) = System.Math.Min(zBound(0), Me.m_T(whrV).Z)
+			zBound(1) = System.Math.Max(zBound(1), Me.m_T(whrV).Z)
 		Next
 
 		Return New OnBox(New On3dPoint(xBound(0), yBound(0), zBound(0)), New On3dPoint(xBound(1), yBound(1), zBound(1)))
@@ -75,12 +75,12 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
 		Dim yBound() As Double = New Double() {Double.MaxValue, Double.MinValue}
 		Dim zBound() As Double = New Double() {Double.MaxValue, Double.MinValue}
 		For whrV As Int32 = 0 To Me.Count - 1
-			xBound(0) = Math.Min(xBound(0), Me.m_T(whrV).U)
-			xBound(1) = Math.Max(xBound(1), Me.m_T(whrV).U)
-			yBound(0) = Math.Min(yBound(0), Me.m_T(whrV).V)
-			yBound(1) = Math.Max(yBound(1), Me.m_T(whrV).V)
-			zBound(0) = Math.Min(zBound(0), Me.m_T(whrV).W)
-			zBound(1) = Math.Max(zBound(1), Me.m_T(whrV).W)
+			xBound(0) = System.Math.Min(xBound(0), Me.m_T(whrV).U)
+			xBound(1) = System.Math.Max(xBound(1), Me.m_T(whrV).U)
+			yBound(0) = System.Math.Min(yBound(0), Me.m_T(whrV).V)
+			yBound(1) = System.Math.Max(yBound(1), Me.m_T(whrV).V)
+			zBound(0) = System.Math.Min(zBound(0), Me.m_T(whrV).W)
+			zBound(1) = System.Math.Max(zBound(1), Me.m_T(whrV).W)
 		Next
 
 		Return New OnBox(New On3dPoint(xBound(0), yBound(0), zBound(0)), New On3dPoint(xBound(1), yBound(1), zBound(1)))
@@ -270,7 +270,7 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
 		Select Case getter.GetDistance()
 			Case Rhino.IRhinoGet.result.distance : Return getter.Distance
 			' Only a typed number is clamped to at least 0.01.
-			Case Rhino.IRhinoGet.result.number : Return Math.Max(0.01, getter.Number)
+			Case Rhino.IRhinoGet.result.number : Return System.Math.Max(0.01, getter.Number)
 			Case Else : Return Double.NaN
 		End Select
 	End Function
@@ -529,7 +529,7 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
             ' BinarySearch returns the bitwise complement of the insertion point when U has no
             ' exact match. Abs turns that into a nearby start index, and the clamps keep it inside
             ' Master.
-            firstprox = Math.Abs(Array.BinarySearch(tUParams, Me(whrV).U))
+            firstprox = System.Math.Abs(Array.BinarySearch(tUParams, Me(whrV).U))
             If (firstprox < 0) Then firstprox = 0
             If (firstprox > Master.Count - 1) Then firstprox = Master.Count - 1
 
@@ -537,11 +537,11 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
             For whrU As Int32 = firstprox To 0 Step -1 : If Master(whrU).Distance_uvw2(Me(whrV)) <= proxy2 Then Call Me.SetNull(whrV) : GoTo TAGGED
                 ' The early exit relies on Master being ordered by U, so every later vertex is
                 ' farther than proxy in U alone.
-                If (Math.Abs(Master(whrU).U - Me(whrV).U) > proxy) Then Exit For
+                If (System.Math.Abs(Master(whrU).U - Me(whrV).U) > proxy) Then Exit For
             Next
             'SCAN FORWORDS
             For whrU As Int32 = firstprox + 1 To Master.Count - 1 : If Master(whrU).Distance_uvw2(Me(whrV)) <= proxy2 Then Call Me.SetNull(whrV) : Exit For
-                If (Math.Abs(Master(whrU).U - Me(whrV).U) > proxy) Then Exit For
+                If (System.Math.Abs(Master(whrU).U - Me(whrV).U) > proxy) Then Exit For
             Next
 TAGGED:
         Next : Call RemoveNulls()
@@ -561,7 +561,7 @@ TAGGED:
             If Me.m_T(whrV) Is Nothing Then Continue For
             For whrS As Int32 = whrV + 1 To Me.Count - 1
                 If (Me.m_T(whrS) Is Nothing) Then Continue For
-                If Me.m_T(whrS).X > Me.m_T(whrV).X - proxy Then Exit For
+                If Me.m_T(whrS).X > Me.m_T(whrV).X + proxy Then Exit For
                 If Me.m_T(whrS).Distance_xyz2(Me.m_T(whrV)) < proxy * proxy Then Me.m_T(whrS) = Nothing : Exit For
             Next
         Next : Call RemoveNulls()

@@ -24,7 +24,7 @@ Namespace Plugin
       Dim ch As New ConvexHull(vServer)
 
       ' The hull curve goes into the active document, and the views are then regenerated.
-      RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.AddCurveObject(ch.ax)
+      RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.AddCurveObject(ch.Hull)
       RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.Regen()
 
       Return RMA.Rhino.IRhinoCommand.result.success

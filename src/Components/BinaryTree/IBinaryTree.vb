@@ -313,14 +313,14 @@ Namespace Components.BinaryTree
                             'Number() returns the length in the units of the 
                             'active modeling space.  I need it squared because I'm 
                             'dealing with area.
-                            SubdivisionOptions.SizeThreshold = Math.Pow(mGetDist.Number, 2)
+                            SubdivisionOptions.SizeThreshold = System.Math.Pow(mGetDist.Number, 2)
                             SubdivisionOptions.SubDivisionEvent = SubdivisionOptions.SubDivisionEvent Or IRecursiveElement.SubDEvent.BranchSize
                             Return True
                         Case IRhinoGet.result.distance
                             'Distance() returns the separation between two 
                             'user-picked points.  I need it squared because I'm dealing 
                             'with areas.
-                            SubdivisionOptions.SizeThreshold = Math.Pow(mGetDist.Distance, 2)
+                            SubdivisionOptions.SizeThreshold = System.Math.Pow(mGetDist.Distance, 2)
                             SubdivisionOptions.SubDivisionEvent = SubdivisionOptions.SubDivisionEvent Or IRecursiveElement.SubDEvent.BranchSize
                             Return True
                         Case IRhinoGet.result.option
@@ -744,14 +744,14 @@ Namespace Components.BinaryTree
                             'Number() returns the length in the units of the 
                             'active modeling space.  I need it cubed because I'm 
                             'dealing with volume.
-                            SubdivisionOptions.SizeThreshold = Math.Pow(mGetDist.Number, 3)
+                            SubdivisionOptions.SizeThreshold = System.Math.Pow(mGetDist.Number, 3)
                             SubdivisionOptions.SubDivisionEvent = SubdivisionOptions.SubDivisionEvent Or IRecursiveElement.SubDEvent.BranchSize
                             Return True
                         Case IRhinoGet.result.distance
                             'Distance() returns the separation between two 
                             'user-picked points.  I need it cubed because I'm dealing 
                             'with volumes.
-                            SubdivisionOptions.SizeThreshold = Math.Pow(mGetDist.Distance, 3)
+                            SubdivisionOptions.SizeThreshold = System.Math.Pow(mGetDist.Distance, 3)
                             SubdivisionOptions.SubDivisionEvent = SubdivisionOptions.SubDivisionEvent Or IRecursiveElement.SubDEvent.BranchSize
                             Return True
                         Case IRhinoGet.result.option

@@ -220,7 +220,7 @@ Public Class FaceServer
         Dim list As New SmartInt32Array()
         For f = 0 To Me.Count - 1
             If Me(f).Cull Then Continue For
-            If Me(f).Item(vertexIndex) >= 0 Then list.Add(f)
+            If Me(f)(vertexIndex) >= 0 Then list.Add(f)
         Next
         Return list
     End Function

@@ -128,7 +128,7 @@ Namespace Components.PixelGrid
                     'undefined --Property returns 0
                 Else
                     ' Integer / yields Double in VB, so counts 5 and 2 give 2.5, not 2.
-                    result = Math.Max(PixelA.Count, PixelB.Count) / Math.Min(PixelA.Count, PixelB.Count)
+                    result = System.Math.Max(PixelA.Count, PixelB.Count) / System.Math.Min(PixelA.Count, PixelB.Count)
 
                 End If
                 Return result
@@ -137,7 +137,7 @@ Namespace Components.PixelGrid
 
         Public ReadOnly Property AbsoluteContrast() As Integer
             Get
-                Return Math.Abs(PixelA.Count - PixelB.Count)
+                Return System.Math.Abs(PixelA.Count - PixelB.Count)
             End Get
         End Property
 
@@ -509,11 +509,11 @@ Namespace Components.PixelGrid
             ' Floor comes first because Convert.ToInt32 rounds half to even, turning 7.5 into 8. A
             ' zero-width box makes the value NaN or infinite, and the conversion then throws
             ' OverflowException.
-            Dim iIndex As Integer = Convert.ToInt32(Math.Floor(dPercentage))
+            Dim iIndex As Integer = Convert.ToInt32(System.Math.Floor(dPercentage))
 
             'Clamp
-            iIndex = Math.Max(iIndex, 0)
-            iIndex = Math.Min(iIndex, Me.I_Count - 1)
+            iIndex = System.Math.Max(iIndex, 0)
+            iIndex = System.Math.Min(iIndex, Me.I_Count - 1)
 
             Return iIndex
 
@@ -528,11 +528,11 @@ Namespace Components.PixelGrid
 
             'Find the index
             dPercentage *= Me.J_Count
-            Dim iIndex As Integer = Convert.ToInt32(Math.Floor(dPercentage))
+            Dim iIndex As Integer = Convert.ToInt32(System.Math.Floor(dPercentage))
 
             'Clamp
-            iIndex = Math.Max(iIndex, 0)
-            iIndex = Math.Min(iIndex, Me.J_Count - 1)
+            iIndex = System.Math.Max(iIndex, 0)
+            iIndex = System.Math.Min(iIndex, Me.J_Count - 1)
 
             Return iIndex
 
@@ -554,11 +554,11 @@ Namespace Components.PixelGrid
         ''' </summary>
         Public Function FindPixels(ByVal x As Double, ByVal y As Double, ByVal SearchRadius As Double, Optional ByVal OmitRadius As Double = Double.NaN) As SmartArray(Of Pixel)
             Dim iPixels As New SmartArray(Of Pixel)
-            Dim iSquaredSearchRadius As Double = Math.Pow(SearchRadius, 2)
+            Dim iSquaredSearchRadius As Double = System.Math.Pow(SearchRadius, 2)
             Dim iSquaredOmitRadius As Double
 
             If Not Double.IsNaN(OmitRadius) Then
-                iSquaredOmitRadius = Math.Pow(OmitRadius, 2)
+                iSquaredOmitRadius = System.Math.Pow(OmitRadius, 2)
 
                 'Search for and omit
                 For Each px As Pixel In Me

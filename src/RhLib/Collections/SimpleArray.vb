@@ -256,7 +256,7 @@ Namespace RhLib.Collections
         Protected Overridable Sub GrowBuffer()
             ' Doubles the capacity, starting at 2 and adding at most 1000 per step: 0 becomes 2, 2
             ' becomes 4, 8 becomes 16, 1500 becomes 2500.
-            Me.Capacity += Math.Min(Math.Max(2, Me.m_Capacity), 1000)
+            Me.Capacity += System.Math.Min(System.Math.Max(2, Me.m_Capacity), 1000)
         End Sub
 
         Public Overridable Function Claim(ByVal nAmount As Integer) As Integer Implements ISimpleArray(Of T).Claim
@@ -283,7 +283,7 @@ Namespace RhLib.Collections
                 Else
                     ReDim Preserve Me.m_T(Me.m_Capacity - 1)
                 End If
-                Me.m_Count = Math.Min(Me.m_Count, Me.m_Capacity)
+                Me.m_Count = System.Math.Min(Me.m_Count, Me.m_Capacity)
             End Set
         End Property
         Public Overridable Property Count() As Integer

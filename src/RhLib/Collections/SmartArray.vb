@@ -53,6 +53,44 @@ Namespace RhLib.Collections
             Array.Sort(Me.m_T)
             Me.m_Sorted = True
         End Sub
+
+        ''' <summary>
+        ''' Checks every pair with CompareTo = 0. With bRemoveBoth every copy goes, otherwise the
+        ''' first of each stays. Matches are marked with SetNull and dropped by RemoveNulls.
+        ''' </summary>
+        Public Overridable Sub RemoveDuplicates(Optional ByVal bRemoveBoth As Boolean = True) Implements ISmartArray(Of T).RemoveDuplicates
+            Dim isCopy(Me.m_Count - 1) As Boolean
+            For i As Integer = 0 To Me.m_Count - 2
+                For j As Integer = i + 1 To Me.m_Count - 1
+                    If Me.m_T(i).CompareTo(Me.m_T(j)) = 0 Then
+                        isCopy(j) = True
+                        If bRemoveBoth Then isCopy(i) = True
+                    End If
+                Next
+            Next
+            For i As Integer = 0 To Me.m_Count - 1
+                If isCopy(i) Then SetNull(i)
+            Next
+            RemoveNulls()
+        End Sub
+
+        ''' <summary>
+        ''' Sorts if needed, then compares neighbours only, with the same rules as RemoveDuplicates.
+        ''' </summary>
+        Public Overridable Sub RemoveSortedDuplicates(Optional ByVal bRemoveBoth As Boolean = True) Implements ISmartArray(Of T).RemoveSortedDuplicates
+            If Not Me.Sorted Then Sort()
+            Dim isCopy(Me.m_Count - 1) As Boolean
+            For i As Integer = 1 To Me.m_Count - 1
+                If Me.m_T(i).CompareTo(Me.m_T(i - 1)) = 0 Then
+                    isCopy(i) = True
+                    If bRemoveBoth Then isCopy(i - 1) = True
+                End If
+            Next
+            For i As Integer = 0 To Me.m_Count - 1
+                If isCopy(i) Then SetNull(i)
+            Next
+            RemoveNulls()
+        End Sub
 #End Region
 
     End Class

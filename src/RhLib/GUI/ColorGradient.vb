@@ -43,7 +43,7 @@ Public Class ColorGradientGrip
   End Get
   Set(ByVal value As Integer)
    ' Every channel is clamped to 0-255, so 300 becomes 255 and -5 becomes 0.
-   m_R = Math.Min(255, Math.Max(value, 0))
+   m_R = System.Math.Min(255, System.Math.Max(value, 0))
   End Set
  End Property
  Public Property G() As Integer
@@ -51,7 +51,7 @@ Public Class ColorGradientGrip
    Return m_G
   End Get
   Set(ByVal value As Integer)
-   m_G = Math.Min(255, Math.Max(value, 0))
+   m_G = System.Math.Min(255, System.Math.Max(value, 0))
   End Set
  End Property
  Public Property B() As Integer
@@ -59,7 +59,7 @@ Public Class ColorGradientGrip
    Return m_B
   End Get
   Set(ByVal value As Integer)
-   m_B = Math.Min(255, Math.Max(value, 0))
+   m_B = System.Math.Min(255, System.Math.Max(value, 0))
   End Set
  End Property
  Public Property A() As Integer
@@ -67,7 +67,7 @@ Public Class ColorGradientGrip
    Return m_A
   End Get
   Set(ByVal value As Integer)
-   m_A = Math.Min(255, Math.Max(value, 0))
+   m_A = System.Math.Min(255, System.Math.Max(value, 0))
   End Set
  End Property
 

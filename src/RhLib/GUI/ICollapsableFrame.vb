@@ -52,6 +52,37 @@ Public MustInherit Class ICollapsableFrame
   ComputeUI()
  End Sub
 
+ ''' <summary>
+ ''' Places the fold button, sets the height for the fold state and rebuilds the rounded border,
+ ''' then repaints. Before Load there is no Graphics to measure with, so an unfolded frame keeps its
+ ''' height until Load calls this again.
+ ''' </summary>
+ Protected Sub ComputeUI()
+  m_ButtonRec = New Rectangle(New Point(m_Radius + 2, 0), lstCollapseIcons.ImageSize)
+  If m_Collapsed Then
+   Height = CollapsedHeight
+  ElseIf m_Graphics IsNot Nothing Then
+   Height = DesiredHeight()
+  End If
+
+  ' With a title the border starts half a button lower, so the button and title sit on its top line.
+  Dim top As Integer = If(m_DrawTitle, m_ButtonRec.Height \ 2, 0)
+  Dim d As Integer = 2 * m_Radius
+  Dim w As Integer = System.Math.Max(Width - 1, d + 1)
+  Dim h As Integer = System.Math.Max(Height - 1 - top, d + 1)
+  m_BorderPath = New GraphicsPath()
+  If d > 0 Then
+   m_BorderPath.AddArc(0, top, d, d, 180, 90)
+   m_BorderPath.AddArc(w - d, top, d, d, 270, 90)
+   m_BorderPath.AddArc(w - d, top + h - d, d, d, 0, 90)
+   m_BorderPath.AddArc(0, top + h - d, d, d, 90, 90)
+   m_BorderPath.CloseFigure()
+  Else
+   m_BorderPath.AddRectangle(New Rectangle(0, top, w, h))
+  End If
+  Invalidate()
+ End Sub
+
  Protected ReadOnly Property CollapsedHeight() As Integer
   Get
    ' The default radius of 4 gives 18 pixels.

@@ -34,7 +34,7 @@ Partial Public Class AreaCullerFrontEnd
             ' Replaces the designer's 10 bars.
             Me.AreaHistogram.BarCount = 20
             For i As Integer = 0 To m_Culler.FaceServer.Count - 1
-                Me.AreaHistogram.AddValue(m_Culler.FaceServer.Item(i).Props.Area)
+                Me.AreaHistogram.AddValue(m_Culler.FaceServer(i).Props.Area)
             Next
         End Set
     End Property

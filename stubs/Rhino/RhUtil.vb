@@ -1,0 +1,141 @@
+' Stand-in for the CAD host's SDK (RMA.Rhino.RhUtil): the application and the one-call getters
+' and geometry helpers.
+Imports RMA.OpenNURBS
+
+Namespace Rhino
+
+    Public Module RhUtil
+        Private ReadOnly s_App As New MRhinoApp()
+
+        Public Function RhinoApp() As MRhinoApp
+            Return s_App
+        End Function
+
+        ''' <summary>
+        ''' Enter keeps value and succeeds; a typed integer within the limits replaces it.
+        ''' </summary>
+        Public Function RhinoGetInteger(ByVal prompt As String, ByVal bAcceptNothing As Boolean, ByRef value As Integer, Optional ByVal lower As Integer = Integer.MinValue, Optional ByVal upper As Integer = Integer.MaxValue) As IRhinoCommand.result
+            Dim getter As New MRhinoGetInteger()
+            getter.SetCommandPrompt(prompt)
+            getter.SetDefaultInteger(value)
+            getter.SetLowerLimit(lower) : getter.SetUpperLimit(upper)
+            Select Case getter.GetInteger()
+                Case IRhinoGet.result.number
+                    value = CInt(getter.Number())
+                    Return IRhinoCommand.result.success
+                Case IRhinoGet.result.[nothing]
+                    Return IRhinoCommand.result.success
+                Case Else
+                    Return IRhinoCommand.result.cancel
+            End Select
+        End Function
+
+        ''' <summary>
+        ''' Enter keeps value and succeeds; a typed number within the limits replaces it. Zero is
+        ''' refused unless bAcceptZero.
+        ''' </summary>
+        Public Function RhinoGetNumber(ByVal prompt As String, ByVal bAcceptNothing As Boolean, ByVal bAcceptZero As Boolean, ByRef value As Double, Optional ByVal lower As Double = Double.NegativeInfinity, Optional ByVal upper As Double = Double.PositiveInfinity) As IRhinoCommand.result
+            Dim getter As New MRhinoGetNumber()
+            getter.SetCommandPrompt(prompt)
+            getter.SetDefaultNumber(value)
+            getter.SetLowerLimit(lower) : getter.SetUpperLimit(upper)
+            Do
+                Select Case getter.GetNumber()
+                    Case IRhinoGet.result.number
+                        If getter.Number() = 0.0 AndAlso Not bAcceptZero Then
+                            RhinoCommandLine.WriteLine("Number must not be zero.")
+                            Continue Do
+                        End If
+                        value = getter.Number()
+                        Return IRhinoCommand.result.success
+                    Case Else
+                        Return IRhinoCommand.result.cancel
+                End Select
+            Loop
+        End Function
+
+        ''' <summary>
+        ''' Writes the picked point into point.
+        ''' </summary>
+        Public Function RhinoGetPoint(ByVal prompt As String, ByVal bAcceptNothing As Boolean, ByVal point As On3dPoint) As IRhinoCommand.result
+            Dim getter As New MRhinoGetPoint()
+            getter.SetCommandPrompt(prompt)
+            getter.AcceptNothing(bAcceptNothing)
+            Select Case getter.GetPoint()
+                Case IRhinoGet.result.point
+                    point.Set(getter.Point().x, getter.Point().y, getter.Point().z)
+                    Return IRhinoCommand.result.success
+                Case IRhinoGet.result.[nothing]
+                    Return IRhinoCommand.result.[nothing]
+                Case Else
+                    Return IRhinoCommand.result.cancel
+            End Select
+        End Function
+
+        ''' <summary>
+        ''' Least-squares plane: through the centroid, normal along the direction of least spread.
+        ''' </summary>
+        Public Function RhinoFitPlaneToPoints(ByVal pts As On3dPointArray, ByVal plane As OnPlane, ByVal bbox As OnBoundingBox) As Integer
+            If pts.Count < 3 Then Return 1
+            Dim c As New On3dPoint(0, 0, 0)
+            For Each p As On3dPoint In pts : c.Set(c.x + p.x / pts.Count, c.y + p.y / pts.Count, c.z + p.z / pts.Count) : Next
+            Dim m(2, 2) As Double
+            For Each p As On3dPoint In pts
+                Dim d() As Double = {p.x - c.x, p.y - c.y, p.z - c.z}
+                For r As Integer = 0 To 2
+                    For k As Integer = 0 To 2 : m(r, k) += d(r) * d(k) : Next
+                Next
+            Next
+            Dim vectors(,) As Double = SymmetricEigenvectors(m)
+            Dim smallest As Integer = 0
+            For i As Integer = 1 To 2
+                If m(i, i) < m(smallest, smallest) Then smallest = i
+            Next
+            Dim normal As New On3dVector(vectors(0, smallest), vectors(1, smallest), vectors(2, smallest))
+            Dim fitted As New OnPlane(c, normal)
+            plane.origin = fitted.origin : plane.xaxis = fitted.xaxis : plane.yaxis = fitted.yaxis : plane.zaxis = fitted.zaxis
+            Return 0
+        End Function
+        ''' <summary>
+        ''' Jacobi rotations: a becomes diagonal (the eigenvalues), the result's columns the vectors.
+        ''' </summary>
+        Private Function SymmetricEigenvectors(ByVal a(,) As Double) As Double(,)
+            Dim v(,) As Double = {{1, 0, 0}, {0, 1, 0}, {0, 0, 1}}
+            For sweep As Integer = 1 To 50
+                For p As Integer = 0 To 1
+                    For q As Integer = p + 1 To 2
+                        If Math.Abs(a(p, q)) < 1.0E-15 Then Continue For
+                        Dim theta As Double = 0.5 * Math.Atan2(2 * a(p, q), a(q, q) - a(p, p))
+                        Dim cs As Double = Math.Cos(theta), sn As Double = Math.Sin(theta)
+                        For k As Integer = 0 To 2
+                            Dim akp As Double = a(k, p), akq As Double = a(k, q)
+                            a(k, p) = cs * akp - sn * akq : a(k, q) = sn * akp + cs * akq
+                        Next
+                        For k As Integer = 0 To 2
+                            Dim apk As Double = a(p, k), aqk As Double = a(q, k)
+                            a(p, k) = cs * apk - sn * aqk : a(q, k) = sn * apk + cs * aqk
+                        Next
+                        For k As Integer = 0 To 2
+                            Dim vkp As Double = v(k, p), vkq As Double = v(k, q)
+                            v(k, p) = cs * vkp - sn * vkq : v(k, q) = sn * vkp + cs * vkq
+                        Next
+                    Next
+                Next
+            Next
+            Return v
+        End Function
+
+        ''' <summary>
+        ''' The host's colour picker; on OK the chosen colour is written into color.
+        ''' </summary>
+        Public Function RhinoColorDialog(ByVal owner As Windows.Forms.IWin32Window, ByVal color As OnColor, Optional ByVal bIncludeButtonColors As Boolean = False) As Boolean
+            Using dialog As New Windows.Forms.ColorDialog()
+                dialog.Color = Drawing.Color.FromArgb(color.Red, color.Green, color.Blue)
+                If dialog.ShowDialog(owner) <> Windows.Forms.DialogResult.OK Then Return False
+                color.SetRGB(dialog.Color.R, dialog.Color.G, dialog.Color.B)
+                Return True
+            End Using
+        End Function
+    End Module
+
+End Namespace
