@@ -114,6 +114,7 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
 	End Sub
 	Public Sub Project()
 		For whrV As Int32 = 0 To Me.Count - 1 : Call Me.m_T(whrV).Project(Me.m_Guide) : Next
+		If Me.m_NoiseDepth > 0 Then Call AddNoiseOffsets()
 		Me.m_IsProjectionValid = True
 	End Sub
 	Public Function UnprojectGeometry(ByVal pt As On3dPoint) As On3dPoint
@@ -469,41 +470,36 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
     Public Enum NoiseAlgorithm As Int32 : Add : Remove : End Enum
     Public Delegate Function MRhinoGetPreProcess(ByVal iGetter As Rhino.MRhinoGet) As Boolean
     Public Delegate Function MRhinoGetResponse(ByVal iGetter As Rhino.MRhinoGet) As Boolean
+    ''' <summary>
+    ''' Add and Remove pair up and may nest: only the outermost Add jitters the points, and the
+    ''' matching outermost Remove restores them by projecting XYZ again. While noise is on, Project
+    ''' jitters what it projects, so a projection during the solve keeps the noise.
+    ''' </summary>
     Public Sub ApplyNoise(ByVal Algorithm As NoiseAlgorithm)
-        ' This Static local keeps one array per instance between calls. A second Add overwrites
-        ' it, so only the most recent noise can be removed.
-        Static noiseVectors() As On3dVector
         ' This is checked before the algorithm, so with Noise at zero a Remove call leaves earlier
         ' offsets in the points.
         If Me.m_Noise = 0.0 Then Return
         Me.m_Sorted = False
-        Dim tRandom As Random
         Select Case Algorithm
             Case NoiseAlgorithm.Add
-                'GENERATE NEW VECTOR ARRAY
-                ReDim noiseVectors(0 To Me.Count - 1)
-
-                'CREATE UNIFORM BOUNDING BOX SHAPED NOISE
-                tRandom = New Random()
-                For whr As Int32 = 0 To Me.Count - 1
-                    ' Each offset lies in [-Noise/2, Noise/2) in U and V only, and W is untouched.
-                    ' For example, Noise 0.02 moves a point by at most 0.01 per axis.
-                    noiseVectors(whr) = New On3dVector(Me.m_Noise * (tRandom.NextDouble - 0.5), _
-                                                  Me.m_Noise * (tRandom.NextDouble - 0.5), 0.0)
-                    Me.m_T(whr).UVWPoint += noiseVectors(whr)
-                Next
+                Me.m_NoiseDepth += 1
+                If Me.m_NoiseDepth = 1 Then Call AddNoiseOffsets()
             Case NoiseAlgorithm.Remove
-                'ENSURE VECTOR ARRAY IS IN-SYNCH
-                If noiseVectors Is Nothing Then Return
-                ' Offsets are only subtracted if the vertex count is unchanged since Add.
-                ' Otherwise they would land on the wrong vertices.
-                If noiseVectors.GetUpperBound(0) <> Me.Count - 1 Then Return
-
-                'SUBTRACT NOISE
-                For whr As Int32 = 0 To Me.Count - 1
-                    Me.m_T(whr).UVWPoint -= noiseVectors(whr)
-                Next : noiseVectors = Nothing
+                If Me.m_NoiseDepth = 0 Then Return
+                Me.m_NoiseDepth -= 1
+                If Me.m_NoiseDepth = 0 Then Call Project()
         End Select
+    End Sub
+    Protected m_NoiseDepth As Int32 = 0
+    Private Sub AddNoiseOffsets()
+        'CREATE UNIFORM BOUNDING BOX SHAPED NOISE
+        Dim tRandom As New Random()
+        For whr As Int32 = 0 To Me.Count - 1
+            ' Each offset lies in [-Noise/2, Noise/2) in U and V only, and W is untouched.
+            ' For example, Noise 0.02 moves a point by at most 0.01 per axis.
+            Me.m_T(whr).UVWPoint += New On3dVector(Me.m_Noise * (tRandom.NextDouble - 0.5), _
+                                                  Me.m_Noise * (tRandom.NextDouble - 0.5), 0.0)
+        Next
     End Sub
     Public Sub RemoveVerticesByType(ByVal iType As Vertex.VertexType)
         'FLAG ROUTINE FOR MARKED VERTICES'

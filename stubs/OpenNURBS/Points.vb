@@ -287,9 +287,16 @@ Namespace OpenNURBS
         Public Sub SetRGB(ByVal r As Integer, ByVal g As Integer, ByVal b As Integer)
             m_Red = Clamp(r) : m_Green = Clamp(g) : m_Blue = Clamp(b)
         End Sub
+        ''' <summary>
+        ''' Fractions are clamped to 0..1; a NaN fraction gives 0.
+        ''' </summary>
         Public Sub SetFractionalRGB(ByVal r As Double, ByVal g As Double, ByVal b As Double)
-            SetRGB(CInt(Math.Round(255 * r)), CInt(Math.Round(255 * g)), CInt(Math.Round(255 * b)))
+            SetRGB(FromFraction(r), FromFraction(g), FromFraction(b))
         End Sub
+        Private Shared Function FromFraction(ByVal f As Double) As Integer
+            If Double.IsNaN(f) Then Return 0
+            Return CInt(Math.Round(255 * Math.Max(0.0, Math.Min(1.0, f))))
+        End Function
         Private Shared Function Clamp(ByVal c As Integer) As Integer
             Return Math.Max(0, Math.Min(255, c))
         End Function
