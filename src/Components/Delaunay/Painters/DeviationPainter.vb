@@ -21,9 +21,12 @@ Namespace Components.Delaunay.Painters
         Public Overrides Function PromptForSettings(ByVal construct As IPointConstructAlgorithm) As Boolean
             Dim nConstruct As FaceServer = construct
 
-            Dim nValue As Boolean = RhUtil.RhinoGetNumber("Threshold value in deviation percentage", True, False, m_Threshold, 0.1, 99.9)
+            ' The prompt takes a percentage; m_Threshold keeps it as a fraction of the largest deviation.
+            Dim percentage As Double = 100 * m_Threshold
+            Dim nValue As Boolean = RhUtil.RhinoGetNumber("Threshold value in deviation percentage", True, False, percentage, 0.1, 99.9)
 
             If nValue = False Then
+                m_Threshold = percentage / 100
                 Return True
             Else
                 Return False
@@ -68,7 +71,7 @@ Namespace Components.Delaunay.Painters
             ' The second grip sits 0.0001 above the first, giving a sharp green-to-orange edge
             ' instead of a blend.
             gradient.Add(New PointConstruct.RhLib.GUI.OnColorGradientGrip((m_Threshold * f_Max) + 0.0001, 255, 190, 0))
-            gradient.Add(New PointConstruct.RhLib.GUI.OnColorGradientGrip(0.5 * (m_Threshold + f_Max), 255, 50, 0))
+            gradient.Add(New PointConstruct.RhLib.GUI.OnColorGradientGrip(0.5 * (m_Threshold * f_Max + f_Max), 255, 50, 0))
             gradient.Add(New PointConstruct.RhLib.GUI.OnColorGradientGrip(f_Max, 220, 0, 35))
 
             gradient.PopulateColorArray(mesh.m_C, f_Values)
