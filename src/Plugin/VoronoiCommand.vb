@@ -36,7 +36,7 @@ Public Class VoronoiCommand
         If Not vCellServer.ComputeSolution(True) Then Return IRhinoCommand.result.cancel
 
         '-Output and Options
-        Return PointConstructCommand.StandardCommandStructure(vCellServer, fServer)
+        Return PointConstructCommand.StandardCommandStructure(vCellServer, {fServer})
     End Function
 End Class
 End Namespace

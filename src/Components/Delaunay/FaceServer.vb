@@ -191,7 +191,7 @@ Public Class FaceServer
     ''' </summary>
     Public Function AdjacentNodes(ByVal index As Integer) As SmartInt32Array
         Dim flat_list As New SmartInt32Array
-        For Each t In Me.m_T
+        For Each t In Me
             If t.A = index Then
                 flat_list.Add(t.B)
                 flat_list.Add(t.C)

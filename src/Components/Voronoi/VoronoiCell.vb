@@ -479,10 +479,10 @@ Namespace Components.Voronoi
 				End If
 
 				Dim mp As New OnMassProperties
-				Dim crv As OnPolylineCurve = SimpleBoundary
+				Dim crv As New OnPolylineCurve(SimpleBoundary)
 				crv.AreaMassProperties(New On3dPoint(0, 0, 0), _
 				   New On3dVector(0, 0, 1), mp, True, False, False, False, _
-				   ROOT.Doc.ModelAbsoluteTolerance * 0.5 + ROOT.Doc.ModelDistanceDisplayPrecision * 0.5, 0.1)
+				   RMA.Rhino.RhUtil.RhinoApp().ActiveDoc().AbsoluteTolerance(), 0.1)
 
 				' Abs drops the sign, so the area does not depend on the winding direction.
 				cache_rma_Area = Math.Abs(mp.Area())
