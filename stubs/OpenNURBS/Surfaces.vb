@@ -213,7 +213,8 @@ Namespace OpenNURBS
         End Function
         Public Overrides Function Describe() As String
             Dim naked As Integer = m_E.FindAll(Function(e) e.m_ti.Count = 1).Count
-            Return String.Format("brep faces={0} edges={1} naked={2}", m_F.Count, m_E.Count, naked)
+            Dim box As OnBoundingBox = BoundingBox()
+            Return String.Format("brep faces={0} edges={1} naked={2} box=({3})-({4})", m_F.Count, m_E.Count, naked, box.m_min, box.m_max)
         End Function
     End Class
 
