@@ -4,6 +4,7 @@ Namespace GUI
 Partial Public Class CullerBrowser
 
     Protected m_Server As PointConstruct.Components.VertexServer
+    Protected m_FaceServer As Components.Delaunay.FaceServer
     Protected allCullers() As Object
 
     Private Sub CullerBrowser_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -88,12 +89,38 @@ Partial Public Class CullerBrowser
 
     End Function
 
-    Sub LoadServer(ByVal iServer As Components.VertexServer)
+    ''' <summary>
+    ''' The triangulation whose faces the chosen cullers tag.
+    ''' </summary>
+    Sub LoadServer(ByVal iServer As Components.Delaunay.FaceServer)
+        m_FaceServer = iServer
+        m_Server = iServer.VertexServer
+    End Sub
 
+    ''' <summary>
+    ''' The cullers of the list, top to bottom, become the face server's cullers and tag its faces;
+    ''' the view is then redrawn. Bars docked to the top stand in reverse order of Controls.
+    ''' </summary>
+    Public Sub ApplyCullers()
+        m_FaceServer.CullerServer.Clear()
+        For i As Integer = pnlCullerList.Controls.Count - 1 To 0 Step -1
+            m_FaceServer.CullerServer.Add(CType(pnlCullerList.Controls(i), CullerBar).Culler)
+        Next
+        m_FaceServer.SolveCullTags()
+        m_FaceServer.DestroyCaches()
+        RMA.Rhino.RhUtil.RhinoApp().ActiveDoc().Regen()
     End Sub
 
     Private Sub btnPreview_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPreview.Click
+        ApplyCullers()
+    End Sub
 
+    Private Sub CullerRedrawRequested(ByVal sender As CullerBar)
+        RMA.Rhino.RhUtil.RhinoApp().ActiveDoc().Regen()
+    End Sub
+
+    Private Sub CullerRecomputeRequested(ByVal sender As CullerBar)
+        ApplyCullers()
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOK.Click
@@ -166,12 +193,35 @@ Partial Public Class CullerBrowser
 
     End Sub
 
+    ''' <summary>
+    ''' typeName is the culler's display Name, as the library labels show it. A copy of that
+    ''' library culler, working on the loaded face server, gets its own bar in the list.
+    ''' </summary>
     Sub AppendCuller(ByVal typeName As String)
-
+        For Each libraryCuller As Components.Delaunay.Cullers.AbstractCuller In allCullers
+            If libraryCuller.Name <> typeName Then Continue For
+            Dim culler As Components.Delaunay.Cullers.AbstractCuller = libraryCuller.CastCopy()
+            culler.FaceServer = m_FaceServer
+            Dim bar As New CullerBar()
+            bar.Culler = culler
+            AddHandler bar.SelectRequested, AddressOf CullerSelectRequested
+            AddHandler bar.RedrawRequested, AddressOf CullerRedrawRequested
+            AddHandler bar.RecomputeRequested, AddressOf CullerRecomputeRequested
+            pnlCullerList.Controls.Add(bar)
+            ' Docked to the top, a control at the front of the z-order is laid out last, so the
+            ' new bar goes below the others.
+            bar.BringToFront()
+            Return
+        Next
     End Sub
 
     Private Sub btnRemove_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnRemove.Click
-
+        For Each bar As CullerBar In pnlCullerList.Controls
+            If bar.IsSelected Then
+                pnlCullerList.Controls.Remove(bar)
+                Exit For
+            End If
+        Next
     End Sub
 End Class
 End Namespace

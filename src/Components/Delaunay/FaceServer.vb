@@ -6,6 +6,7 @@ Public Class FaceServer
     Implements ICopyReferenceType(Of FaceServer)
 
     Protected m_CullerServer As New SmartArray(Of ICuller)()
+    Protected m_CullerBrowser As GUI.CullerBrowser
     Public Sub New(ByVal nVertexServer As VertexServer)
         MyBase.New(nVertexServer)
         ' The triangulation tests points by U and V, and projection happens once, here.
@@ -299,8 +300,17 @@ Public Class FaceServer
 #End Region
 
 #Region "Participating"
+    ''' <summary>
+    ''' Offers the culler types by name; the one picked asks for its settings and joins
+    ''' CullerServer. True when a culler was added.
+    ''' </summary>
     Public Function PromptForCullers() As Boolean
-        Return False
+        Dim culler As Cullers.AbstractCuller = VertexServer.PromptForInstanceObject(GetType(ICuller), "Add a culler", "")
+        If culler Is Nothing Then Return False
+        culler.FaceServer = Me
+        If Not culler.PromptForSettings() Then Return False
+        CullerServer.Add(culler)
+        Return True
     End Function
     ''' <summary>
     ''' On cancel the painter stays unchanged. On success both mesh caches are dropped, so the next
@@ -489,9 +499,16 @@ Public Class FaceServer
                 RMA.Rhino.RhUtil.RhinoApp().ActiveDoc().AddPointCloudObject(Me.VertexServer.XYZCloud)
             Case "CULLSERVER"
                 Dim browser = New PointConstruct.GUI.CullerBrowser
-                browser.LoadServer(Me.VertexServer)
+                browser.LoadServer(Me)
                 ' Opens without blocking, owned by the main window.
                 browser.Show(RMA.Rhino.RhUtil.RhinoApp().MainWnd())
+                m_CullerBrowser = browser
+            Case "CLOSECULLSERVER"
+                ' The browser's OK sends this: its cullers are applied and it closes.
+                If m_CullerBrowser Is Nothing Then Return False
+                m_CullerBrowser.ApplyCullers()
+                m_CullerBrowser.Close()
+                m_CullerBrowser = Nothing
         End Select
     End Function
 #End Region
@@ -684,6 +701,8 @@ Public Class FaceServer
             Next
             Me.m_fStatic.RemoveNulls()
             Me.m_fStatic.DestroyCaches()
+            ' Cullers and the culler front ends read the face properties.
+            Me.m_fStatic.RecomputeAllFaceProperties()
         End Sub
 
     End Class

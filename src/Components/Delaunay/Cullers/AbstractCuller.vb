@@ -8,14 +8,17 @@ Namespace Components.Delaunay.Cullers
 ''' PostProcessIteration and Recover are hooks around the passes.
 ''' </summary>
 Public MustInherit Class AbstractCuller
-  Implements INamed, ICopyReferenceType(Of AbstractCuller), IComparable
+  Implements INamed, ICopyReferenceType(Of AbstractCuller), IComparable, ICuller
 
 #Region "standard properties"
   Public MustOverride ReadOnly Property Name() As String Implements INamed.Name
   Public MustOverride ReadOnly Property Description() As String Implements INamed.Description
-  Public MustOverride ReadOnly Property InstanceDescription() As String
+  Public MustOverride ReadOnly Property InstanceDescription() As String Implements ICuller.InstanceDescription
 
   Public MustOverride Function CastCopy() As AbstractCuller Implements ICopyReferenceType(Of AbstractCuller).CastCopy
+  Private Function ICuller_CastCopy() As ICuller Implements ICopyReferenceType(Of ICuller).CastCopy
+    Return CastCopy()
+  End Function
 
   Protected m_FaceServer As FaceServer
   ''' <summary>
@@ -32,6 +35,18 @@ Public MustInherit Class AbstractCuller
     End Set
   End Property
 
+  ''' <summary>
+  ''' ICuller's view of the culler: the vertex server of its face server.
+  ''' </summary>
+  Public Property VertexServer() As VertexServer Implements ICuller.VertexServer
+    Get
+      Return m_FaceServer.VertexServer
+    End Get
+    Set(ByVal value As VertexServer)
+      m_FaceServer.VertexServer = value
+    End Set
+  End Property
+
   Protected Overridable Sub RespondToFaceServerAssignment()
     ' This method is designed to be overridden - we only need to worry about it if something has to happen when the face server is assigned
   End Sub
@@ -44,7 +59,7 @@ Public MustInherit Class AbstractCuller
   ''' Returns the number of faces culled. Returning False from this Integer function gives 0, so a
   ''' missing face server or a failed hook reads as nothing culled.
   ''' </summary>
-  Public Overridable Function CullFaces() As Integer
+  Public Overridable Function CullFaces() As Integer Implements ICuller.CullFaces
     ' Feedback is reset on every run, so RenderCuller shows only the latest run. This must happen
     ' before any AddFeedbackTriangle call.
     m_A = New On3dPointArray()
@@ -115,7 +130,7 @@ Public MustInherit Class AbstractCuller
   End Property
 
   Protected m_Colour As New OnColor(0, 0, 0)
-  Public Overridable Property Colour() As OnColor
+  Public Overridable Property Colour() As OnColor Implements ICuller.Colour
     Get
       Return m_Colour
     End Get
@@ -128,7 +143,7 @@ Public MustInherit Class AbstractCuller
 #Region "commands and application"
   ' **** Commands and application ****
   '
-  Public Overridable Function PromptForSettings() As Boolean
+  Public Overridable Function PromptForSettings() As Boolean Implements ICuller.PromptForSettings
     Return False
   End Function
 
@@ -144,7 +159,7 @@ Public MustInherit Class AbstractCuller
     m_C.Append(C)
   End Sub
 
-  Public Overridable Sub RenderCuller(ByVal iPipeline As MRhinoDisplayPipeline, ByVal iPipelineAttributes As MDisplayPipelineAttributes)
+  Public Overridable Sub RenderCuller(ByVal iPipeline As MRhinoDisplayPipeline, ByVal iPipelineAttributes As MDisplayPipelineAttributes) Implements ICuller.RenderCuller
     ' Nothing to draw before the first CullFaces.
     If m_A Is Nothing Then Return
     If m_A.Count = 0 Then Return
@@ -163,7 +178,7 @@ Public MustInherit Class AbstractCuller
     Return Name.CompareTo(other.Name)
   End Function
 
-  Public MustOverride Function FrontEnd() As System.Windows.Forms.Control
+  Public MustOverride Function FrontEnd() As System.Windows.Forms.Control Implements ICuller.FrontEnd
 End Class
 
 ''' <summary>
