@@ -30,7 +30,7 @@ Public Class DelaunayTests
         Dim output As String = Session.Run(Cloud, "Delaunay", "1", "", "List")
         Assert.Contains("Delaunay: success", output)
         Assert.Contains("[display] conduits=1", output)
-        Assert.Matches("2 mesh vertices=12 faces=\d+ colours=yes group=""Delaunay \[.+\]""", output)
+        Assert.Matches("2 mesh vertices=12 faces=\d+ colours=yes box=\S+ group=""Delaunay \[.+\]""", output)
         Dim mesh As OnMesh = Session.Geometry(Of OnMesh)(2)
         Assert.Equal(2 * 12 - 7 - 2, mesh.m_F.Count)
         For Each f As OnMeshFace In mesh.m_F

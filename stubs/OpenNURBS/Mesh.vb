@@ -245,7 +245,8 @@ Namespace OpenNURBS
             Return IOn.object_type.mesh_object
         End Function
         Public Overrides Function Describe() As String
-            Return String.Format("mesh vertices={0} faces={1} colours={2}", m_V.Count, m_F.Count, If(m_C.Count > 0 AndAlso m_C.Count = m_V.Count, "yes", "no"))
+            Dim box As OnBoundingBox = BoundingBox()
+            Return String.Format("mesh vertices={0} faces={1} colours={2} box=({3})-({4})", m_V.Count, m_F.Count, If(m_C.Count > 0 AndAlso m_C.Count = m_V.Count, "yes", "no"), box.m_min, box.m_max)
         End Function
     End Class
 

@@ -120,6 +120,12 @@ Namespace Rhino
             m_color_source = IOn.object_color_source.color_from_layer
             m_group_list.Clear()
         End Sub
+        Friend Function Copy() As MRhinoObjectAttributes
+            Dim c As MRhinoObjectAttributes = DirectCast(MemberwiseClone(), MRhinoObjectAttributes)
+            c.m_color = New OnColor(m_color)
+            c.m_group_list = New List(Of Integer)(m_group_list)
+            Return c
+        End Function
         Public Sub AddToGroup(ByVal groupIndex As Integer)
             If Not m_group_list.Contains(groupIndex) Then m_group_list.Add(groupIndex)
         End Sub
@@ -154,7 +160,7 @@ Namespace Rhino
         Friend Function Add(Of T As MRhinoObject)(ByVal obj As T, ByVal attributes As MRhinoObjectAttributes) As T
             SyncLock m_Objects
                 obj.m_Id = m_NextId : m_NextId += 1
-                If attributes IsNot Nothing Then obj.m_Attributes = attributes
+                If attributes IsNot Nothing Then obj.m_Attributes = attributes.Copy()
                 m_Objects.Add(obj)
             End SyncLock
             Return obj

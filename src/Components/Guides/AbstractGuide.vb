@@ -246,13 +246,14 @@ Namespace Components.Guides
         End Property
         ''' <summary>
         ''' Only the coordinate order changes: XZ swaps y and z, and YZ rotates (x,y,z) to (y,z,x).
+        ''' The XZ plane's normal is -Y, so its w is -y, as the inherited Unproject reads it.
         ''' </summary>
         Public Overrides Function Project(ByVal iSample As On3dPoint) As On3dPoint
             Select Case m_PlaneTag
                 Case WorldPlane.XY
                     Return New On3dPoint(iSample.x, iSample.y, iSample.z)
                 Case WorldPlane.XZ
-                    Return New On3dPoint(iSample.x, iSample.z, iSample.y)
+                    Return New On3dPoint(iSample.x, iSample.z, -iSample.y)
                 Case Else
                     Return New On3dPoint(iSample.y, iSample.z, iSample.x)
 

@@ -89,7 +89,7 @@ Namespace Components.Network
     ''' <summary>
     ''' Matches by reference, not by value, with a linear scan. Returns -1 when the node is absent.
     ''' </summary>
-    Default Public ReadOnly Property FindInstanceIndex(ByVal Node As NetworkNode) As Integer
+    Public ReadOnly Property FindInstanceIndex(ByVal Node As NetworkNode) As Integer
       Get
         If Me.Count = 0 Then Return -1
 
@@ -158,7 +158,7 @@ Namespace Components.Network
         For Each link As NetworkNode.NetworkLink In Node
           defAttributes.SetColorSource(RMA.OpenNURBS.IOn.object_color_source.color_from_object)
           defAttributes.m_color = link.Colour
-          Dim l As New RMA.OpenNURBS.OnLine(Node.Coordinate, link.Other.Coordinate)
+          Dim l As New RMA.OpenNURBS.OnLine(VertexServer.UnprojectGeometry(Node.Coordinate), VertexServer.UnprojectGeometry(link.Other.Coordinate))
           RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.AddCurveObject(l, defAttributes)
           N += 1
         Next

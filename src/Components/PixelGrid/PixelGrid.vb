@@ -419,7 +419,7 @@ Namespace Components.PixelGrid
                 Dim cBox As New OnBox(cache_MeshManifestation.Cache.BoundingBox())
                 Return cBox
             Else
-                Return VertexServer.XYZBoundingBox
+                Return VertexServer.UVWBoundingBox
             End If
 
         End Function
@@ -581,6 +581,22 @@ Namespace Components.PixelGrid
         End Function
 
         ''' <summary>
+        ''' The pixel and the occupied pixels around it out to the first ring, so that the local
+        ''' group and the rings of GetRemoteGroup leave no gap between them.
+        ''' </summary>
+        Public Function GetLocalGroup(ByVal px As Pixel) As SmartArray(Of Pixel)
+            Return FindPixels(px.Box.Center.x, px.Box.Center.y, ClusterLevelRadius(1))
+        End Function
+
+        ''' <summary>
+        ''' The occupied pixels of ring n around the pixel: out to ClusterLevelRadius(n), beyond
+        ''' ClusterLevelRadius(n - 1).
+        ''' </summary>
+        Public Function GetRemoteGroup(ByVal px As Pixel, ByVal n As Integer) As SmartArray(Of Pixel)
+            Return FindPixels(px.Box.Center.x, px.Box.Center.y, ClusterLevelRadius(n), ClusterLevelRadius(n - 1))
+        End Function
+
+        ''' <summary>
         ''' Level 0 is one cell width, e.g. width 5 at level 2 gives 15.
         ''' </summary>
         Public ReadOnly Property ClusterLevelRadius(ByVal iLevel As Integer) As Double
@@ -694,6 +710,33 @@ Namespace Components.PixelGrid
             Public Sub New(ByVal pGrid As PixelGrid)
                 MyBase.New(pGrid.VertexServer, "PixelGrid")
                 m_PixelGrid = pGrid
+            End Sub
+
+            ''' <summary>
+            ''' Replaces the pixels with I_Count by J_Count new ones over the grid's box, puts each
+            ''' vertex index into the pixel its U,V maps to, and paints. A square grid keeps I_Count
+            ''' and sets J_Count so that the cells come out square.
+            ''' </summary>
+            Protected Overrides Sub Internal_Process()
+                With m_PixelGrid
+                    .Clear()
+                    If .SquareGrid Then
+                        Dim box As OnBox = .BoundingBox
+                        .J_Count = System.Math.Max(1, Convert.ToInt32(box.Depth * .I_Count / box.Width))
+                    End If
+                    ReDim .m_Grid(.I_Count - 1, .J_Count - 1)
+                    For i As Integer = 0 To .I_Count - 1
+                        For j As Integer = 0 To .J_Count - 1
+                            .m_Grid(i, j) = New Pixel(m_PixelGrid, i, j)
+                            .Add(.m_Grid(i, j))
+                        Next
+                    Next
+                    For v As Integer = 0 To VertexServer.Count - 1
+                        m_Progress = 100 * v / VertexServer.Count
+                        .m_Grid(.MapX(VertexServer(v).U), .MapY(VertexServer(v).V)).Add(v)
+                    Next
+                    .Painter.Paint(m_PixelGrid, Nothing)
+                End With
             End Sub
 
 

@@ -30,7 +30,7 @@ Public MustInherit Class AbstractNetworkPainter : Implements IConstructPainter
         Dim network As Network = CType(construct, Network)
         For Each nod As NetworkNode In network
             For Each link As NetworkNode.NetworkLink In nod
-                dp.DrawLine(nod.Coordinate, link.Other.Coordinate, link.Colour, 1)
+                dp.DrawLine(network.VertexServer.UnprojectGeometry(nod.Coordinate), network.VertexServer.UnprojectGeometry(link.Other.Coordinate), link.Colour, 1)
             Next
         Next
     End Sub

@@ -57,6 +57,25 @@ Namespace Components.PixelGrid.Painters
                 Return "Exposure"
             End Get
         End Property
+
+        ''' <summary>
+        ''' Colour follows how many of the pixel's four sides are exposed: the edge to an empty
+        ''' neighbour has infinite relative contrast, and a side on the grid's border counts too.
+        ''' </summary>
+        Protected Overrides Sub Paint_Grid(ByVal grid As PixelGrid)
+            Dim cGradient As New OnColorGradient
+            cGradient.Add(New OnColorGradientGrip(0, 0, 100, 0))
+            cGradient.Add(New OnColorGradientGrip(2, 255, 200, 0))
+            cGradient.Add(New OnColorGradientGrip(4, 200, 0, 0))
+
+            For Each px As Pixel In grid
+                Dim exposed As Integer = 0
+                For Each neighbour As Pixel In New Pixel() {grid(px.I - 1, px.J), grid(px.I + 1, px.J), grid(px.I, px.J - 1), grid(px.I, px.J + 1)}
+                    If neighbour Is Nothing OrElse Double.IsPositiveInfinity(New PixelEdge(px, neighbour).RelativeContrast) Then exposed += 1
+                Next
+                px.Colour = cGradient.SolveColor(exposed)
+            Next
+        End Sub
     End Class
 
 End Namespace
