@@ -243,6 +243,13 @@ Namespace OpenNURBS
         Public Overrides Function PointAt(ByVal t As Double) As On3dPoint
             Return m_line.PointAt(t)
         End Function
+        Public Overrides Function IsPolyline(ByVal pline As OnPolyline) As Integer
+            If pline IsNot Nothing Then
+                pline.SetCount(0)
+                pline.Append(m_line.from) : pline.Append(m_line.to)
+            End If
+            Return 2
+        End Function
         Protected Overrides Function CurveDescription() As String
             Return String.Format("line from ({0}) to ({1})", m_line.from, m_line.to)
         End Function

@@ -126,6 +126,118 @@ Namespace Rhino
         End Function
 
         ''' <summary>
+        ''' One planar face on the four corners, in their order.
+        ''' </summary>
+        Public Function RhinoCreate1FaceBrepFromPoints(ByVal corners() As On3dPoint) As OnBrep
+            Dim brep As New OnBrep()
+            brep.AddPlanarFace(corners)
+            brep.JoinEdges(0.0)
+            Return brep
+        End Function
+
+        ''' <summary>
+        ''' Joins the faces that share edges into connected pieces. A face side that another face's
+        ''' corner splits (a T-junction) is split there first, so the pieces meet edge to edge.
+        ''' </summary>
+        Public Function RhinoJoinBreps(ByVal breps() As OnBrep, ByRef joined() As OnBrep, ByVal tolerance As Double) As Boolean
+            Dim all As OnBrep = JoinedFaces(breps, tolerance)
+            Dim pieceOf(all.m_F.Count - 1) As Integer
+            For f As Integer = 0 To all.m_F.Count - 1 : pieceOf(f) = f : Next
+            Dim root As Func(Of Integer, Integer) = Function(f)
+                                                        While pieceOf(f) <> f : f = pieceOf(f) : End While
+                                                        Return f
+                                                    End Function
+            For Each edge As OnBrepEdge In all.m_E
+                For k As Integer = 1 To edge.m_ti.Count - 1
+                    pieceOf(root(all.m_F.IndexOf(all.m_T(edge.m_ti(k)).Face))) = root(all.m_F.IndexOf(all.m_T(edge.m_ti(0)).Face))
+                Next
+            Next
+            Dim pieces As New Dictionary(Of Integer, OnBrep)
+            For f As Integer = 0 To all.m_F.Count - 1
+                Dim r As Integer = root(f)
+                If Not pieces.ContainsKey(r) Then pieces(r) = New OnBrep()
+                pieces(r).AddPlanarFace(all.m_F(f).m_Loop)
+            Next
+            For Each piece As OnBrep In pieces.Values : piece.JoinEdges(tolerance) : Next
+            joined = New List(Of OnBrep)(pieces.Values).ToArray()
+            Return True
+        End Function
+        Public Function RhinoJoinBreps(ByVal breps() As OnBrep, ByVal tolerance As Double) As OnBrep
+            Return JoinedFaces(breps, tolerance)
+        End Function
+        Private Function JoinedFaces(ByVal breps() As OnBrep, ByVal tolerance As Double) As OnBrep
+            Dim loops As New List(Of List(Of On3dPoint))
+            For Each b As OnBrep In breps
+                If b Is Nothing Then Continue For
+                For Each f As OnBrepFace In b.m_F : loops.Add(New List(Of On3dPoint)(f.m_Loop)) : Next
+            Next
+            Dim result As New OnBrep()
+            For Each faceLoop As List(Of On3dPoint) In loops
+                Dim split As New List(Of On3dPoint)
+                For k As Integer = 0 To faceLoop.Count - 1
+                    Dim a As On3dPoint = faceLoop(k), b As On3dPoint = faceLoop((k + 1) Mod faceLoop.Count)
+                    Dim side As New OnLine(a, b)
+                    Dim inner As New SortedList(Of Double, On3dPoint)
+                    For Each other As List(Of On3dPoint) In loops
+                        For Each p As On3dPoint In other
+                            Dim t As Double = OnUtil.ON_DotProduct(p - a, b - a) / OnUtil.ON_DotProduct(b - a, b - a)
+                            If t > 0 AndAlso t < 1 AndAlso side.PointAt(t).DistanceTo(p) <= Math.Max(tolerance, 0.000000001) AndAlso p.DistanceTo(a) > tolerance AndAlso p.DistanceTo(b) > tolerance AndAlso Not inner.ContainsKey(t) Then inner.Add(t, p)
+                        Next
+                    Next
+                    split.Add(a)
+                    split.AddRange(inner.Values)
+                Next
+                result.AddPlanarFace(split)
+            Next
+            result.JoinEdges(Math.Max(tolerance, 0.000000001))
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Chains curves whose ends meet within the tolerance into polylines; False when a curve is
+        ''' not straight-sided.
+        ''' </summary>
+        Public Function RhinoMergeCurves(ByVal curves() As OnCurve, ByRef merged() As OnCurve, ByVal tolerance As Double, ByVal bPreserveDirection As Boolean) As Boolean
+            Dim pieces As New List(Of List(Of On3dPoint))
+            For Each c As OnCurve In curves
+                Dim pl As New OnPolyline()
+                If c.IsPolyline(pl) = 0 Then Return False
+                pieces.Add(New List(Of On3dPoint)(pl.ToArray()))
+            Next
+            Dim chains As New List(Of OnCurve)
+            While pieces.Count > 0
+                Dim chain As List(Of On3dPoint) = pieces(0)
+                pieces.RemoveAt(0)
+                Dim grown As Boolean = True
+                While grown
+                    grown = False
+                    For i As Integer = 0 To pieces.Count - 1
+                        Dim p As List(Of On3dPoint) = pieces(i)
+                        If chain(chain.Count - 1).DistanceTo(p(0)) <= tolerance Then
+                            chain.AddRange(p.Skip(1))
+                        ElseIf chain(chain.Count - 1).DistanceTo(p(p.Count - 1)) <= tolerance Then
+                            p.Reverse() : chain.AddRange(p.Skip(1))
+                        ElseIf chain(0).DistanceTo(p(p.Count - 1)) <= tolerance Then
+                            chain.InsertRange(0, p.Take(p.Count - 1))
+                        ElseIf chain(0).DistanceTo(p(0)) <= tolerance Then
+                            p.Reverse() : chain.InsertRange(0, p.Take(p.Count - 1))
+                        Else
+                            Continue For
+                        End If
+                        pieces.RemoveAt(i)
+                        grown = True
+                        Exit For
+                    Next
+                End While
+                Dim merge As New OnPolyline()
+                For Each point As On3dPoint In chain : merge.Append(point) : Next
+                chains.Add(New OnPolylineCurve(merge))
+            End While
+            merged = chains.ToArray()
+            Return True
+        End Function
+
+        ''' <summary>
         ''' The host's colour picker; on OK the chosen colour is written into color.
         ''' </summary>
         Public Function RhinoColorDialog(ByVal owner As Windows.Forms.IWin32Window, ByVal color As OnColor, Optional ByVal bIncludeButtonColors As Boolean = False) As Boolean

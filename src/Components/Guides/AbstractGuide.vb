@@ -318,7 +318,7 @@ Namespace Components.Guides
         Public Overrides Function Unproject(ByVal iSample As On3dPoint) As On3dPoint
             Dim location As On3dPoint = m_Sphere.PointAt(iSample.x, iSample.y)
             Dim v As On3dVector = m_Sphere.NormalAt(iSample.x, iSample.y)
-            v *= m_Sphere.radius * iSample.z
+            v *= iSample.z
             Return location + v
         End Function
 
@@ -388,7 +388,7 @@ Namespace Components.Guides
             u = Math.Asin(iSample.x / dist)
             If Math.Acos(iSample.y / dist) > Math.PI / 2 Then u = (Math.PI - u)
             Dim norm As On3dVector = m_Sphere.NormalAt(u, v)
-            norm *= m_Sphere.radius * iSample.z
+            norm *= iSample.z
             Return m_Sphere.PointAt(u, v) + norm
 
         End Function
