@@ -7,7 +7,7 @@ Public Class PointInputTests
         Dim output As String = Session.Run()
         Dim commandTypes As Integer = GetType(PointConstruct.Plugin.PointConstructPlugIn).Assembly.GetTypes().Count(Function(t) Not t.IsAbstract AndAlso t.IsSubclassOf(GetType(RMA.Rhino.MRhinoCommand)))
         Assert.Contains("Loaded plug-in PointSetTools 1.0.0.2", output)
-        Assert.Contains(commandTypes & " commands: ConvexHull", output)
+        Assert.Contains(commandTypes & " commands: 3DVoronoi ConvexHull", output)
         Assert.Equal(commandTypes, RMA.Rhino.RhinoHost.Commands.Count)
     End Sub
 

@@ -74,7 +74,7 @@ Select Case d.ShowDialog
             ' Converts the 1-based range to 0-based indices. For example, min 3, count 7 and freq
             ' 2 visit indices 2, 4 and 6, which are bubbles 3, 5 and 7.
             For n As Integer = min - 1 To count - 1 Step freq
-                Dim tet As VoronoiBubble = ServeBub.Item(n)
+                Dim tet As VoronoiBubble = ServeBub(n)
                 Select Case ServeBub.Solution
                     Case VoronoiBubbleServer.GeometrySolution.InsertVertices
                     Case VoronoiBubbleServer.GeometrySolution.InsertBoundaries

@@ -182,7 +182,8 @@ Namespace Rhino
         End Function
         Private Function Answer(ByVal text As String, ByVal parse As Func(Of String, IRhinoGet.result)) As IRhinoGet.result
             If text.Length = 0 Then
-                If m_AcceptNothing Then Return IRhinoGet.result.[nothing]
+                ' Enter with nothing picked also ends an object selection.
+                If m_AcceptNothing OrElse TypeOf Me Is MRhinoGetObject Then Return IRhinoGet.result.[nothing]
                 If Not Double.IsNaN(m_DefaultNumber) Then
                     Dim r As IRhinoGet.result = parse(m_DefaultNumber.ToString("R", CultureInfo.InvariantCulture))
                     If r <> IRhinoGet.result.no_result Then Return r

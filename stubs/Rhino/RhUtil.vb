@@ -194,6 +194,23 @@ Namespace Rhino
         End Function
 
         ''' <summary>
+        ''' A planar face for each closed polyline curve; False when none of them is one.
+        ''' </summary>
+        Public Function RhinoMakePlanarBreps(ByVal curves() As OnCurve, ByRef breps() As OnBrep) As Boolean
+            Dim faces As New List(Of OnBrep)
+            For Each c As OnCurve In curves
+                Dim pl As New OnPolyline()
+                If c Is Nothing OrElse Not c.IsClosed OrElse c.IsPolyline(pl) < 4 Then Continue For
+                Dim face As New OnBrep()
+                face.AddPlanarFace(pl.ToArray().Take(pl.Count - 1))
+                face.JoinEdges(0.0)
+                faces.Add(face)
+            Next
+            breps = If(faces.Count = 0, Nothing, faces.ToArray())
+            Return faces.Count > 0
+        End Function
+
+        ''' <summary>
         ''' Chains curves whose ends meet within the tolerance into polylines; False when a curve is
         ''' not straight-sided.
         ''' </summary>
