@@ -63,6 +63,10 @@ Namespace OpenNURBS
         Public m_FN As New On3fVectorArray()
         Public m_C As New ArrayOnColor()
         Public m_T As New On2fPointArray()
+        ''' <summary>
+        ''' Built on first use and dropped by every call that changes the faces.
+        ''' </summary>
+        Private m_Topology As IOnMeshTopology
 
         Public Sub New()
             m_F = New OnMeshFaceArray(0)
@@ -93,6 +97,7 @@ Namespace OpenNURBS
             Dim face As New OnMeshFace()
             face.vi = New Integer() {a, b, c, d}
             m_F(f) = face
+            m_Topology = Nothing
             Return True
         End Function
         Public Function SetTriangle(ByVal f As Integer, ByVal a As Integer, ByVal b As Integer, ByVal c As Integer) As Boolean
@@ -103,6 +108,7 @@ Namespace OpenNURBS
         ''' Adds the other mesh's vertices, faces (re-indexed) and per-vertex data.
         ''' </summary>
         Public Function Append(ByVal other As OnMesh) As Boolean
+            m_Topology = Nothing
             Dim offset As Integer = m_V.Count
             For Each p As On3fPoint In other.m_V : m_V.Append(New On3fPoint(p.x, p.y, p.z)) : Next
             For Each f As OnMeshFace In other.m_F
@@ -157,6 +163,7 @@ Namespace OpenNURBS
         ''' Removes faces with repeated corners or no area; returns how many went.
         ''' </summary>
         Public Function CullDegenerateFaces() As Integer
+            m_Topology = Nothing
             Dim removed As Integer = 0
             For i As Integer = m_F.Count - 1 To 0 Step -1
                 Dim f As OnMeshFace = m_F(i)
@@ -183,6 +190,7 @@ Namespace OpenNURBS
             Next
             Dim removed As Integer = m_V.Count - n
             If removed = 0 Then Return 0
+            m_Topology = Nothing
             For Each f As OnMeshFace In m_F
                 For k As Integer = 0 To 3 : f.vi(k) = map(f.vi(k)) : Next
             Next
@@ -206,6 +214,7 @@ Namespace OpenNURBS
         ''' </summary>
         Public ReadOnly Property Topology() As IOnMeshTopology
             Get
+                If m_Topology IsNot Nothing Then Return m_Topology
                 Dim neighbours(m_V.Count - 1) As HashSet(Of Integer)
                 For i As Integer = 0 To m_V.Count - 1 : neighbours(i) = New HashSet(Of Integer) : Next
                 For Each f As OnMeshFace In m_F
@@ -218,6 +227,7 @@ Namespace OpenNURBS
                 Dim top As New IOnMeshTopology()
                 ReDim top.m_Valence(m_V.Count - 1)
                 For i As Integer = 0 To m_V.Count - 1 : top.m_Valence(i) = neighbours(i).Count : Next
+                m_Topology = top
                 Return top
             End Get
         End Property
