@@ -68,10 +68,7 @@ Namespace RhLib.Collections
                     End If
                 Next
             Next
-            For i As Integer = 0 To Me.m_Count - 1
-                If isCopy(i) Then SetNull(i)
-            Next
-            RemoveNulls()
+            RemoveMarked(isCopy)
         End Sub
 
         ''' <summary>
@@ -86,7 +83,14 @@ Namespace RhLib.Collections
                     If bRemoveBoth Then isCopy(i - 1) = True
                 End If
             Next
-            For i As Integer = 0 To Me.m_Count - 1
+            RemoveMarked(isCopy)
+        End Sub
+
+        ''' <summary>
+        ''' Marks each flagged item with SetNull and drops them all with RemoveNulls.
+        ''' </summary>
+        Private Sub RemoveMarked(ByVal isCopy() As Boolean)
+            For i As Integer = 0 To isCopy.Length - 1
                 If isCopy(i) Then SetNull(i)
             Next
             RemoveNulls()
