@@ -21,6 +21,20 @@ Public Class CullerTests
         Assert.True(areas.All(Function(a) a <= 5.0001))
     End Sub
 
+    Private Const Fan As String = "PointCloud 0,0,0 6,0,0 10,3,0 8,8,0 2,9,0 -1,5,0 4,4,0 7,3,0 3,1.5,0 4,0.3,0 2,0.35,0"
+
+    <Fact>
+    Public Sub CullersTagTheFacesOfARecompute()
+        Session.Run(Fan, "Delaunay", "1", "Cullers", "Area", "7", "", "0", "Complete")
+        Assert.Equal(9, Session.Geometry(Of OnMesh)(2).m_F.Count)
+    End Sub
+
+    <Fact>
+    Public Sub CulledFacesAreDrawnInTheCullersColour()
+        Dim output As String = Session.Run(Fan, "Delaunay", "1", "Cullers", "Area", "7", "", "Complete")
+        Assert.Contains("DrawTriangle=5", output)
+    End Sub
+
     <Fact>
     Public Sub TopologyCullerPeelsTheNakedFacesAndCancelAddsNoCuller()
         Session.Run(Cloud, "Delaunay", "1", "Cullers", "Esc", "Cullers", "Topology", "Filter", "", "Complete")

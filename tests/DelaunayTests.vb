@@ -14,6 +14,18 @@ Public Class DelaunayTests
     End Sub
 
     <Fact>
+    Public Sub NoiseWiderThanThePointsKeepsEveryPoint()
+        Session.Run("PointCloud 0.5,0.3,1 7.2,1.1,0 3.3,5.4,2 9.1,6.2,0 1.4,8.3,0 5.6,3.1,0.5 8.2,9.4,0 4.4,9.9,0", "Delaunay", "1", "Noise", "200", "Complete")
+        Assert.Equal(8, Session.Geometry(Of OnMesh)(2).m_V.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ThinTrianglesOnTheHullAreKept()
+        Session.Run("PointCloud 19,5,0 17,14,0 5,16,0 14,16,0 15,20,0 18,6,0", "Delaunay", "1", "")
+        Assert.Equal(2 * 6 - 4 - 2, Session.Geometry(Of OnMesh)(2).m_F.Count)
+    End Sub
+
+    <Fact>
     Public Sub DeviationThresholdIsAPercentageOfTheLargestDeviation()
         Session.Run("PointCloud 0,0,0 10,0,0 10,10,0 0,10,0 5,5,10 2,8,1", "Delaunay", "1", "Shader", "Deviation", "20", "Complete")
         Dim mesh As OnMesh = Session.Geometry(Of OnMesh)(2)

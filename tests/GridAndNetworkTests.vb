@@ -13,6 +13,23 @@ Public Class GridAndNetworkTests
         Assert.Contains("mesh vertices=12 faces=3 colours=yes box=(0,0,0)-(4,4,0)", output)
     End Sub
 
+    ''' <summary>
+    ''' The host runs as the start command runs it, where an exception left on the worker thread
+    ''' ends the process. The first Esc of each pair is taken by the progress prompt or, once the
+    ''' grid is done, by the options; the second ends the command or is an unknown command.
+    ''' </summary>
+    <Fact>
+    Public Sub EscapeWhileTheGridRecomputesKeepsTheHostRunning()
+        Dim start As New Diagnostics.ProcessStartInfo("mono", String.Format("""{0}"" ""{1}""", GetType(RMA.Rhino.RhinoHost).Assembly.Location, Session.PlugInPath)) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using host As Diagnostics.Process = Diagnostics.Process.Start(start)
+            host.StandardInput.WriteLine("PointCloud 0,1.5,0 0,1.6,0 1.5,0,0 1.5,1.5,0 1.2,1.2,0 1.8,1.8,0 2.5,1.5,0 1.5,2.5,0 3.5,4,0 4,0.5,0")
+            For i As Integer = 3 To 12 : host.StandardInput.WriteLine("PixelGrid" & vbLf & "All" & vbLf & i & vbLf & "Esc" & vbLf & "Esc") : Next
+            host.StandardInput.WriteLine("List")
+            host.StandardInput.Close()
+            Assert.Matches("Command: List\r?\n1 pointcloud points=10", host.StandardOutput.ReadToEnd())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ExposureColoursCellsByTheirSidesOnEmptiness()
         Session.Run(Corner, "PixelGrid", "1", "XCount", "2", "YCount", "2", "Shader", "Exposure", "Complete")

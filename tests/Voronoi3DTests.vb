@@ -16,7 +16,8 @@ Public Class Voronoi3DTests
                                        Dim name = AllControls(form).OfType(Of ComboBox)().FirstOrDefault(Function(c) c.Text = "3DVoronoiSolution")
                                        If name IsNot Nothing Then
                                            name.Text = path
-                                           buttons.First(Function(b) b.Text = "Save" OrElse b.Text = "Open").PerformClick()
+                                           ' Clicked after the tick, so the tick can answer an overwrite prompt.
+                                           form.BeginInvoke(New MethodInvoker(AddressOf buttons.First(Function(b) b.Text = "Save" OrElse b.Text = "Open").PerformClick))
                                        ElseIf buttons.Any(Function(b) b.Text = "OK") AndAlso Not TypeOf form Is PointConstruct.GUI.CullerBrowser Then
                                            buttons.First(Function(b) b.Text = "OK").PerformClick()
                                        End If
@@ -75,13 +76,22 @@ Public Class Voronoi3DTests
     End Sub
 
     <Fact>
-    Public Sub SavedSolutionImportsItsCellsInAGroup()
+    Public Sub PointsThatDifferOnlyInHeightGetCellsOfTheirOwn()
+        Dim output As String = Session.Run("PointCloud -1,-1,-1 1,-1,-1 -1,1,-1 1,1,-1 -1,-1,1 1,-1,1 -1,1,1 1,1,1 0,0,0", "3DVoronoi", "1", "", "Polysurfaces", "List")
+        Assert.Equal(9, System.Text.RegularExpressions.Regex.Matches(output, "brep faces=").Count)
+        Assert.Contains("brep faces=14 edges=36 naked=0 ", output)
+    End Sub
+
+    <Fact>
+    Public Sub SavedSolutionImportsItsCellsInAGroupAndIsSavedOver()
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "PointConstructTest.3dv")
         IO.File.Delete(path)
         Dim output As String
         Using AnswerDialogs(path)
-            output = Session.Run(Sites, "3DVoronoi", "1", "", "File", "Import3DVoronoiSolution", "SubSet", "2", "4", "Boundaries")
+            output = Session.Run(Sites, "3DVoronoi", "1", "", "File", "Import3DVoronoiSolution", "SubSet", "2", "4", "Boundaries", "3DVoronoi", "1", "", "File")
         End Using
+        Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(output, "3DVoronoi: success").Count)
+        Assert.True(New IO.FileInfo(path).Length > 4)
         Assert.True(IO.File.Exists(path))
         Assert.Contains("6 voronoi bubbles were read from file.", output)
         Assert.Contains("Import3DVoronoiSolution: success", output)

@@ -42,7 +42,7 @@ Public Class VoronoiTests
         cells.ComputeSolution()
         Dim painter As New Voronoi.Painters.AreaPainter()
         painter.Paint(cells)
-        Dim byArea = Enumerable.Range(0, cells.Count).OrderBy(Function(i) cells(i).Area).ToList()
+        Dim byArea = Enumerable.Range(0, cells.Count).OrderBy(Function(i) cells(i).RMA_Area).ToList()
         Assert.Equal("60,0,15", cells(byArea.First()).Colour.ToString())
         Assert.Equal("110,240,50", cells(byArea.Last()).Colour.ToString())
     End Sub

@@ -164,9 +164,11 @@ Namespace Components
                             gs.SetCommandPrompt(Process.ProgressMessage)
                             Select Case gs.GetString()
                                 Case IRhinoGet.result.cancel
-                                    ' Cancel leaves the loop so cleanup still runs. The result is
-                                    ' then False unless the process finished meanwhile.
+                                    ' Cancel leaves the loop so cleanup still runs once the worker
+                                    ' has ended. The result is then False unless the process
+                                    ' finished meanwhile.
                                     t.Abort()
+                                    t.Join()
                                     Exit While
                                 ' Leaving the application returns at once, without removing noise
                                 ' or calling Recover.
@@ -237,7 +239,12 @@ Namespace Components
                 ''' </summary>
                 Public Sub Process()
                     m_Completed = False
-                    Internal_Process()
+                    Try
+                        Internal_Process()
+                    Catch ex As InvalidOperationException When TypeOf ex.InnerException Is System.Threading.ThreadAbortException
+                        ' Mono wraps an abort that lands inside Array.Sort. The cancelled run just ends.
+                        Return
+                    End Try
                     m_Completed = True
                     RhUtil.RhinoApp.ActiveDoc.Regen()
                 End Sub

@@ -115,6 +115,7 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
 	Public Sub Project()
 		For whrV As Int32 = 0 To Me.Count - 1 : Call Me.m_T(whrV).Project(Me.m_Guide) : Next
 		If Me.m_NoiseDepth > 0 Then Call AddNoiseOffsets()
+		Me.cache_UVWBBox.DestroyCache()
 		Me.m_IsProjectionValid = True
 	End Sub
 	Public Function UnprojectGeometry(ByVal pt As On3dPoint) As On3dPoint
@@ -500,6 +501,7 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
             Me.m_T(whr).UVWPoint += New On3dVector(Me.m_Noise * (tRandom.NextDouble - 0.5), _
                                                   Me.m_Noise * (tRandom.NextDouble - 0.5), 0.0)
         Next
+        Me.cache_UVWBBox.DestroyCache()
     End Sub
     Public Sub RemoveVerticesByType(ByVal iType As Vertex.VertexType)
         'FLAG ROUTINE FOR MARKED VERTICES'

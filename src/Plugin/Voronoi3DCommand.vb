@@ -29,7 +29,7 @@ Public Class Voronoi3DCommand
         End If
         RhUtil.RhinoApp().SetCommandPrompt("Searching for duplicates... please wait")
         RhUtil.RhinoApp().Wait(1)
-        vBubbleServer.VertexServer.RemoveSortedDuplicates(False)
+        vBubbleServer.VertexServer.RemoveVerticesByProximity(0.0001)
         RhUtil.RhinoApp().ActiveDoc().UnselectAll()
         RhUtil.RhinoApp().ActiveDoc().Regen()
 
@@ -37,7 +37,7 @@ Public Class Voronoi3DCommand
         If vBubbleServer.SubtractionVertexServer.PromptForInput("Geometry to subtract from solution (optional)") = True Then
             RhUtil.RhinoApp().SetCommandPrompt("Searching for duplicates... please wait")
             RhUtil.RhinoApp().Wait(1)
-            vBubbleServer.SubtractionVertexServer.RemoveSortedDuplicates(False)
+            vBubbleServer.SubtractionVertexServer.RemoveVerticesByProximity(0.0001)
             RhUtil.RhinoApp().SetCommandPrompt("Searching for cross-set duplicates... please wait")
             RhUtil.RhinoApp().Wait(1)
             ' Subtraction vertices within 0.0001 of a main vertex are removed, so no point is in

@@ -376,6 +376,16 @@ Public Class FaceServer
 #End Region
 
 
+    ''' <summary>
+    ''' Each culler's feedback is drawn over the painted solution.
+    ''' </summary>
+    Public Overrides Sub RenderInRhinoView(ByVal dp As RMA.Rhino.MRhinoDisplayPipeline, ByVal att As RMA.Rhino.MDisplayPipelineAttributes)
+        MyBase.RenderInRhinoView(dp, att)
+        For Each c In CullerServer
+            c.RenderCuller(dp, att)
+        Next
+    End Sub
+
     Public Overrides Sub Clear()
         DestroyCaches()
         MyBase.Clear()
@@ -529,6 +539,11 @@ Public Class FaceServer
         Return process
     End Function
     Protected Overrides Sub Recover()
+        ' A triangulation stopped half way leaves its four corners last. They go, with its faces.
+        If VertexServer.LastItem.Tag = Vertex.VertexType.SuperTriangle Then
+            VertexServer.Count -= 4
+            Clear()
+        End If
         VertexServer.ApplyNoise(PointConstruct.Components.VertexServer.NoiseAlgorithm.Remove)
         DestroyCaches()
     End Sub
@@ -547,15 +562,16 @@ Public Class FaceServer
         End Sub
 
         ''' <summary>
-        ''' The UVW box is scaled tenfold about its centre so the four corners lie outside every
-        ''' point: U from 0 to 2 becomes -9 to 11. The corners follow the original vertices as n,
-        ''' n+1, n+2 and n+3.
+        ''' The UVW box is scaled a millionfold about its centre so the four corners lie outside
+        ''' every point and outside the circumcircle of every thin triangle on the hull: U from 0
+        ''' to 2 becomes -999999 to 1000001. The corners follow the original vertices as n, n+1,
+        ''' n+2 and n+3.
         ''' </summary>
         Protected Sub AddSuperTriangleVertices()
             Dim bbox As OnBox = Me.VertexServer.UVWBoundingBox
             Dim original_vertex_count As Integer = Me.VertexServer.Count
             Dim scale As New RMA.OpenNURBS.OnXform
-            scale.Scale(bbox.Center, 10)
+            scale.Scale(bbox.Center, 1000000)
             bbox.Transform(scale)
 
             Dim u, v As Double
@@ -701,8 +717,10 @@ Public Class FaceServer
             Next
             Me.m_fStatic.RemoveNulls()
             Me.m_fStatic.DestroyCaches()
-            ' Cullers and the culler front ends read the face properties.
+            ' Cullers and the culler front ends read the face properties, so the cullers the
+            ' server holds tag the new faces after them.
             Me.m_fStatic.RecomputeAllFaceProperties()
+            Me.m_fStatic.SolveCullTags()
         End Sub
 
     End Class

@@ -30,17 +30,18 @@ Public Class VoronoiBubbleServer
         MyBase.New(Nothing)
         Success = True
         Try
-            Dim nFileStream As New IO.FileStream(FilePath_3dv, IO.FileMode.Open, IO.FileAccess.Read)
-            Dim nReader As New IO.BinaryReader(nFileStream)
-            '-read total number of bubbles
-            Dim BubbleCount As Integer = nReader.ReadInt32
-            ' Success is passed by reference into each bubble and stops the loop at the first
-            ' failed read.
-            For i As Integer = 0 To BubbleCount - 1
-                Dim newB As New VoronoiBubble(nReader, Success)
-                If Not Success Then Exit For
-                Add(newB)
-            Next
+            Using nFileStream As New IO.FileStream(FilePath_3dv, IO.FileMode.Open, IO.FileAccess.Read)
+                Dim nReader As New IO.BinaryReader(nFileStream)
+                '-read total number of bubbles
+                Dim BubbleCount As Integer = nReader.ReadInt32
+                ' Success is passed by reference into each bubble and stops the loop at the first
+                ' failed read.
+                For i As Integer = 0 To BubbleCount - 1
+                    Dim newB As New VoronoiBubble(nReader, Success)
+                    If Not Success Then Exit For
+                    Add(newB)
+                Next
+            End Using
             ' Success is True whenever at least one bubble was read, even if later ones failed.
             Success = (Count > 0)
         Catch ex As Exception

@@ -92,7 +92,7 @@ Public Class AreaPainter
   ReDim Area(0 To construct.Count - 1)
   For i As Integer = 0 To construct.Count - 1
    ' The square root gives a linear size, so colours spread by cell width rather than by area.
-   Area(i) = Math.Sqrt(construct(i).Area)
+   Area(i) = Math.Sqrt(construct(i).RMA_Area)
    A_min = Math.Min(A_min, Area(i))
    A_max = Math.Max(A_max, Area(i))
   Next
