@@ -541,7 +541,7 @@ Public Class FaceServer
     Protected Overrides Sub Recover()
         ' A triangulation stopped half way leaves its four corners last. They go, with its faces.
         If VertexServer.LastItem.Tag = Vertex.VertexType.SuperTriangle Then
-            VertexServer.Count -= 4
+            Call New DelaunayAlgorithm(Me).RemoveSuperTriangleVertices()
             Clear()
         End If
         VertexServer.ApplyNoise(PointConstruct.Components.VertexServer.NoiseAlgorithm.Remove)
@@ -629,7 +629,7 @@ Public Class FaceServer
                                      original_vertex_count + 2, _
                                      Me.VertexServer)
         End Sub
-        Protected Sub RemoveSuperTriangleVertices()
+        Friend Sub RemoveSuperTriangleVertices()
             ' Relies on the four corners being the last vertices. If the last one is not tagged
             ' SuperTriangle, nothing is removed.
             If Me.VertexServer.LastItem.Tag <> Vertex.VertexType.SuperTriangle Then Return
