@@ -29,6 +29,16 @@ Public Class TreeTests
     End Sub
 
     <Fact>
+    Public Sub AcceptingTheEdgeLengthDefaultKeepsTheThreshold()
+        Dim output As String = Session.Run(Cloud, "QuadTree", "1", "AreaThreshold", "4", "AreaThreshold", "ByEdgeLength", "", "Esc", "Esc",
+                                           "Octree", "1", "VolumeThreshold", "8", "VolumeThreshold", "ByEdgeLength", "", "Esc", "Esc")
+        ' The edge of a 4 square and of an 8 cube is 2; Enter takes it back to the same threshold.
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(output, "Box edge length threshold <2>").Count)
+        Assert.DoesNotContain("AreaThreshold=16", output)
+        Assert.DoesNotContain("VolumeThreshold=512", output)
+    End Sub
+
+    <Fact>
     Public Sub FindLoopsOutlinesTheKeptLeaves()
         Session.Run(Corners, "TestFindLoops", "1", "10", "1", "")
         Dim loops = Session.Objects().Skip(1).Select(Function(o) DirectCast(o.Geometry(), OnPolylineCurve)).ToList()

@@ -304,7 +304,8 @@ Namespace Components.BinaryTree
                     mGetDist.SetCommandPrompt("Box edge length threshold")
                     mGetDist.AddCommandOption(New MRhinoCommandOptionName("Disable"))
                     mGetDist.AddCommandOption(New MRhinoCommandOptionName("ByArea"))
-                    mGetDist.SetDefaultNumber(SubdivisionOptions.SizeThreshold)
+                    ' The default is the edge of a square of the stored area.
+                    mGetDist.SetDefaultNumber(System.Math.Sqrt(SubdivisionOptions.SizeThreshold))
 
                     Select Case mGetDist.GetDistance
                         ' Typed and picked lengths are both squared into an area, e.g. an edge of
@@ -735,7 +736,8 @@ Namespace Components.BinaryTree
                     mGetDist.SetCommandPrompt("Box edge length threshold")
                     mGetDist.AddCommandOption(New MRhinoCommandOptionName("Disable"))
                     mGetDist.AddCommandOption(New MRhinoCommandOptionName("ByVolume"))
-                    mGetDist.SetDefaultNumber(SubdivisionOptions.SizeThreshold)
+                    ' The default is the edge of a cube of the stored volume.
+                    mGetDist.SetDefaultNumber(System.Math.Pow(SubdivisionOptions.SizeThreshold, 1 / 3))
 
                     Select Case mGetDist.GetDistance
                         ' Typed and picked lengths are both cubed into a volume, e.g. an edge of 2

@@ -182,7 +182,7 @@ Namespace Components.Network
       Dim rand As New Random
       Dim index As Integer
       For w As Integer = 1 To PathCount
-        index = rand.Next(0, Count - 1)
+        index = rand.Next(0, Count)
 
         For i As Integer = 1 To PathLength
           rp(index) += 1
@@ -305,7 +305,7 @@ Namespace Components.Network
         If Not Pixels Is Nothing Then
           For Each Pix As Pixel In Pixels
             For i As Integer = 0 To Pix.Count - 1
-              Node.AddLink(Me(Pix(i)))
+              If Pix(i) <> Node.Index Then Node.AddLink(Me(Pix(i)))
             Next
           Next
         End If

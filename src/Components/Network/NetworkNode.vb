@@ -103,12 +103,12 @@ Namespace Components.Network
                     w = Me.Index + i
 
                     'v ~ u delta
-                    v = iNetwork(w).m_Node.U - m_Node.U
+                    If w < iNetwork.Count Then v = iNetwork(w).m_Node.U - m_Node.U
 
                     '****************************************
                     'check.u.delta
                     '****************************************
-                    If w >= Count OrElse v > dLimit Then
+                    If w >= iNetwork.Count OrElse v > dLimit Then
                         ' With the data sorted by U, the U gap is a lower bound on the full
                         ' distance. Once it exceeds the limit, no later vertex in that direction
                         ' can be in range.
@@ -128,6 +128,11 @@ Namespace Components.Network
                             '****************************************
                         End If
                     End If
+                End If
+                'upstream vector: the same U bound, towards the lower indices
+                If IsContinued_Upstream Then
+                    w = Me.Index - i
+                    If w < 0 OrElse m_Node.U - iNetwork(w).m_Node.U > dLimit Then IsContinued_Upstream = False
                 End If
             Loop
             'trim ArrayList to size

@@ -85,7 +85,7 @@ Public Class SpanningCircle
 
             Case 2
 
-                Dim vTmp As On3dVector = VertexServer(0).UVWPoint - VertexServer(1).UVWPoint
+                Dim vTmp As On3dVector = VertexServer(1).UVWPoint - VertexServer(0).UVWPoint
                 vTmp *= 0.5
                 m_Center = VertexServer(0).UVWPoint + vTmp
                 m_Radius = vTmp.Length
@@ -93,7 +93,7 @@ Public Class SpanningCircle
 
             Case 3
 
-                Dim tmpCircle As New OnCircle(VertexServer(0).UVWPoint, VertexServer(1).UVWPoint, VertexServer(2).UVWPoint)
+                Dim tmpCircle As OnCircle = CreateCircle(VertexServer(0).UVWPoint, VertexServer(1).UVWPoint, VertexServer(2).UVWPoint)
                 m_Center = New On3dPoint(tmpCircle.Center)
                 m_Radius = tmpCircle.radius
                 Return True
@@ -114,7 +114,7 @@ Public Class SpanningCircle
         ' The rough start circle has the first and last vertex as its diameter, with z set to 0.
         ' The loop then covers every vertex in between, in a single pass.
         m_Center = New On3dPoint(0.5 * (VertexServer.FirstItem.U + VertexServer.LastItem.U), 0.5 * (VertexServer.FirstItem.V + VertexServer.LastItem.V), 0.0)
-        m_Radius = 0.5 * VertexServer.FirstItem.UVWPoint.DistanceTo(VertexServer.LastItem.UVWPoint)
+        m_Radius = m_Center.DistanceTo(New On3dPoint(VertexServer.FirstItem.U, VertexServer.FirstItem.V, 0.0))
 
         For i As Integer = 1 To VertexServer.Count - 2
             ExtendBCircle(i)
@@ -128,7 +128,7 @@ Public Class SpanningCircle
     ''' </summary>
     Protected Sub ExtendBCircle(ByVal i As Integer)
 
-        Dim iPt As On3dPoint = VertexServer(i).UVWPoint
+        Dim iPt As New On3dPoint(VertexServer(i).U, VertexServer(i).V, 0.0)
         Dim iDistance As Double = iPt.DistanceTo(m_Center)
 
         If iDistance > m_Radius Then
@@ -194,8 +194,8 @@ Public Class SpanningCircle
 
         ' Set up the circle through a, b and c and find the furthest point
         oCircle = CreateCircle(iPts(ci), iPts(cj), iPts(ck))
-        ' The loop has no iteration cap. It ends when the furthest point is one of the three
-        ' defining points or lies inside the circle.
+        ' The loop ends when the furthest point is one of the three defining points or lies inside
+        ' the circle. Each pass grows the circle, so no triple comes back.
         Dim iLoop As Integer = -1
 
         Do
@@ -211,9 +211,16 @@ Public Class SpanningCircle
                 Exit Do
             End If
 
-            ' If not then remove the previous furthest point from consideration and update the circle
-            ci = cj : cj = ck : ck = ck_t
-            oCircle = CreateCircle(iPts(ci), iPts(cj), iPts(ck))
+            ' If not then drop the defining point that leaves the smallest circle still holding it
+            Dim iTriples As Integer()() = {New Integer() {cj, ck, ci}, New Integer() {ci, ck, cj}, New Integer() {ci, cj, ck}}
+            Dim iBest As OnCircle = Nothing
+            For Each t As Integer() In iTriples
+                Dim tCircle As OnCircle = CreateCircle(iPts(t(0)), iPts(t(1)), iPts(ck_t))
+                If iPts(t(2)).DistanceTo(tCircle.Center) <= tCircle.radius * (1 + 0.000000001) AndAlso (iBest Is Nothing OrElse tCircle.radius < iBest.radius) Then
+                    iBest = tCircle : ci = t(0) : cj = t(1)
+                End If
+            Next
+            ck = ck_t : oCircle = iBest
 
         Loop While True
 
@@ -291,8 +298,17 @@ Exit_:
 
     End Function
 
+    ''' <summary>
+    ''' The smallest circle around three points: the longest side as diameter when the triangle is
+    ''' right, obtuse or collinear, else the circle through all three.
+    ''' </summary>
     Protected Function CreateCircle(ByVal A As On3dPoint, ByVal B As On3dPoint, ByVal C As On3dPoint) As OnCircle
 
+        Dim iPts As On3dPoint() = {A, B, C}
+        For i As Integer = 0 To 2
+            Dim iCircle As OnCircle = CreateCircle(iPts(i), iPts((i + 1) Mod 3))
+            If iPts((i + 2) Mod 3).DistanceTo(iCircle.Center) <= iCircle.radius Then Return iCircle
+        Next
         Return New OnCircle(A, B, C)
 
     End Function

@@ -189,7 +189,14 @@ Public Class VoronoiBubbleFacet
         Loop
 
         If Intersectionpoints.Count = 0 Then Return Nothing
-        If Intersectionpoints.Count = 1 Then Return Nothing
+        If Intersectionpoints.Count = 1 Then
+            ' the plane only touches the facet: drop the vertex inserted for that crossing
+            For i = 0 To Me.Count - 1
+                If Me(i).IsNew Then Me(i) = Nothing
+            Next
+            Me.RemoveNulls()
+            Return Nothing
+        End If
 
         Dim initial As Integer = -1
 

@@ -377,11 +377,10 @@ Namespace Components.Voronoi
 		End Property
 
 
+		Private vocels_Aux_CastOnPolyline As OnPolyline
 		ReadOnly Property CastOnPolyline() As OnPolyline
 			Get
-				' A Static local in an instance property keeps one value per cell. It is built
-				' once and returned on later calls.
-				Static vocels_Aux_CastOnPolyline As OnPolyline
+				' Built once and returned on later calls, until DestroyCaches.
 				If (Not (vocels_Aux_CastOnPolyline Is Nothing)) Then
 					Return vocels_Aux_CastOnPolyline
 				End If
@@ -399,9 +398,9 @@ Namespace Components.Voronoi
 		End Property
 
 		'Arraylist of onlineObjects
+		Private Vocell_Aux_LineSegments As System.Collections.ArrayList
 		ReadOnly Property CastOnLineSegments() As ArrayList
 			Get
-				Static Vocell_Aux_LineSegments As System.Collections.ArrayList
 				If (Not (Vocell_Aux_LineSegments Is Nothing)) Then
 					Return Vocell_Aux_LineSegments
 				End If
@@ -511,19 +510,22 @@ Namespace Components.Voronoi
 					cache_Area += ComputeSegmentArea(Me(i).x, Me(i).y, Me(i + 1).x, Me(i + 1).y, Ymin - 1)
 				Next
 				cache_Area += ComputeSegmentArea(LastItem.x, LastItem.y, FirstItem.x, FirstItem.y, Ymin - 1)
+				' Either winding gives the area.
+				cache_Area = Math.Abs(cache_Area)
 				Return cache_Area
 			End Get
 		End Property
 
 
 		Private Function ComputeSegmentArea(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal Base As Double) As Double
-			'Calculates the positive area underneath the selected segment going from high to low.
+			'Calculates the area underneath the selected segment: positive going from high to low x,
+			'negative going from low to high, so the area under the far side of the cell cancels.
 			Dim A, B As Double
 			A = Math.Abs(x1 - x2) * Math.Abs(y1 - y2) * 0.5
 			' The result is the triangle under the sloped part plus the strip down to Base. For
 			' (0,2) to (4,0) with Base -1 that is 4 + 4 = 8.
 			B = Math.Abs(x1 - x2) * (Math.Min(y1, y2) - Base)
-			Return A + B
+			Return Math.Sign(x1 - x2) * (A + B)
 		End Function
 
 		ReadOnly Property Circumference() As Double
@@ -613,8 +615,10 @@ Namespace Components.Voronoi
 		End Function
 
 		Public Sub DestroyCaches() Implements ICacheObjectImplementation.DestroyCaches
-			' Only the simplified boundary cache is cleared here. The Static values in the other
-			' properties are left as they are.
+			' The outline, its segments and the simplified boundary are cleared here. The Static
+			' values in the other properties are left as they are.
+			vocels_Aux_CastOnPolyline = Nothing
+			Vocell_Aux_LineSegments = Nothing
 			cache_SimpleBoundary.DestroyCache()
 		End Sub
 	End Class

@@ -140,11 +140,14 @@ Public Class VoronoiCellServer
     Protected Overrides Function ComputeBoundingbox() As OnBox
         If Not cache_Boundary.IsCache Then Return Me.VertexServer.DisplayBoundingbox
 
-        Dim output As New OnBox(cache_Boundary.Cache(0).BoundingBox)
+        ' Cells without a boundary (Nothing entries) add nothing to the box.
+        Dim output As OnBox = Nothing
         Dim i As Integer
-        For i = 1 To cache_Boundary.Cache.GetUpperBound(0)
-            output.Grow(cache_Boundary.Cache(i).BoundingBox)
+        For i = 0 To cache_Boundary.Cache.GetUpperBound(0)
+            If cache_Boundary.Cache(i) Is Nothing Then Continue For
+            If output Is Nothing Then output = New OnBox(cache_Boundary.Cache(i).BoundingBox) Else output.Grow(cache_Boundary.Cache(i).BoundingBox)
         Next
+        If output Is Nothing Then Return Me.VertexServer.DisplayBoundingbox
         Return output
     End Function
 
