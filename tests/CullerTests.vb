@@ -30,6 +30,14 @@ Public Class CullerTests
     End Sub
 
     <Fact>
+    Public Sub ShaderChosenAfterCullingColoursEachKeptVertexOnce()
+        Session.Run(Fan.Replace("2,0.35,0", "2,0.35,0 20,20,0"), "Delaunay", "1", "Cullers", "Area", "20", "", "Shader", "UVW", "Complete")
+        Dim mesh As OnMesh = Session.Geometry(Of OnMesh)(2)
+        Assert.Equal(11, mesh.m_V.Count)
+        Assert.Equal(mesh.m_V.Count, mesh.m_C.Count)
+    End Sub
+
+    <Fact>
     Public Sub CulledFacesAreDrawnInTheCullersColour()
         Dim output As String = Session.Run(Fan, "Delaunay", "1", "Cullers", "Area", "7", "", "Complete")
         Assert.Contains("DrawTriangle=5", output)
@@ -40,6 +48,13 @@ Public Class CullerTests
         Session.Run(Cloud, "Delaunay", "1", "Cullers", "Esc", "Cullers", "Topology", "Filter", "", "Complete")
         ' Each of the 7 hull edges lies on its own face.
         Assert.Equal(15 - 7, Session.Geometry(Of OnMesh)(2).m_F.Count)
+    End Sub
+
+    <Fact>
+    Public Sub IterativeExposedCullerPeelsAStripFromItsEnds()
+        ' Each pass culls the end triangles, whose old boundary side and newly opened side make two.
+        Session.Run("PointCloud 0,0,0 1,1,0 2,0,0 3,1,0 4,0,0 5,1,0 6,0,0 7,1,0 8,0,0", "Delaunay", "1", "Cullers", "Topology", "Filter", "Filter", "Filter", "Iterative", "", "Complete")
+        Assert.Equal(0, Session.Geometry(Of OnMesh)(2).m_F.Count)
     End Sub
 
     ''' <summary>

@@ -33,9 +33,12 @@ Namespace Components
         Public Shared Sub RenderBoxCorners(ByVal dp As RMA.Rhino.MRhinoDisplayPipeline, ByVal box As OnBox)
             If box Is Nothing Then Return
             Dim diag As RMA.OpenNURBS.On3dVector = box.Diagonal
-            ' Tick length is a tenth of the thinnest box side, e.g. a 10 x 4 x 2 box gives
-            ' 0.2-unit ticks, so they stay short on flat boxes.
-            Dim drawSize As Double = 0.1 * box.MinimumThickness
+            ' Tick length is a tenth of the thinnest box side that has a length, e.g. a 10 x 4 x 2
+            ' box gives 0.2-unit ticks and a flat 10 x 4 x 0 box 0.4-unit ticks.
+            Dim drawSize As Double = 0
+            For Each side As Double In New Double() {box.Width, box.Depth, box.Height}
+                If side > 0 AndAlso (drawSize = 0 OrElse 0.1 * side < drawSize) Then drawSize = 0.1 * side
+            Next
             Dim pts As RMA.OpenNURBS.On3dPointArray = New On3dPointArray
             box.GetCorners(pts)
             For Each v As RMA.OpenNURBS.On3dPoint In pts

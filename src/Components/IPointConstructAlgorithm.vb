@@ -157,8 +157,10 @@ Namespace Components
                         If (i > 50) Then gs.SetWaitDuration(0.25)
                         If (i > 100) Then gs.SetWaitDuration(0.5)
                         If (i > 500) Then gs.SetWaitDuration(1.0)
-                        ' Until the worker finishes, each poll shows its progress as the prompt.
+                        ' Until the worker finishes, each poll shows its progress as the prompt. Once
+                        ' it has, its last step (the document regen) is waited for before clean-up.
                         If (Process.IsCompleted) Then
+                            t.Join()
                             Exit While
                         Else
                             gs.SetCommandPrompt(Process.ProgressMessage)

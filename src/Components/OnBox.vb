@@ -148,7 +148,7 @@ End Function
 Public Overloads Function GetFace(ByVal face As BoxFace) As OnPlane
     Select Case face
         Case BoxFace.X_negative : Return New OnPlane(m_min, PointAt(0, 0, 1), PointAt(0, 1, 0))
-        Case BoxFace.X_positive : Return New OnPlane(m_max, PointAt(0, 1, 1), PointAt(1, 1, 0))
+        Case BoxFace.X_positive : Return New OnPlane(m_max, PointAt(1, 0, 1), PointAt(1, 1, 0))
         Case BoxFace.Y_negative : Return New OnPlane(m_min, PointAt(1, 0, 0), PointAt(0, 0, 1))
         Case BoxFace.Y_positive : Return New OnPlane(m_max, PointAt(1, 1, 0), PointAt(0, 1, 1))
         Case BoxFace.Z_negative : Return New OnPlane(m_min, PointAt(0, 1, 0), PointAt(1, 0, 0))

@@ -241,10 +241,10 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
                 Case OpenNURBS.IOn.object_type.curve_object
                     ' The interval is asked for lazily, once, and only if a curve is selected,
                     ' then reused for every curve. Cancelling returns False, but vertices from
-                    ' earlier objects stay appended.
+                    ' earlier objects stay appended, with the caches dropped.
                     If Double.IsNaN(sampleInterval) Then
                         sampleInterval = PromptForSampleInterval()
-                        If Double.IsNaN(sampleInterval) Then Return False
+                        If Double.IsNaN(sampleInterval) Then DestroyCaches() : Return False
                     End If : nbPts += Me.AppendRhinoCurveObject(getter.Object(idxObject), sampleInterval)
                 Case OpenNURBS.IOn.object_type.mesh_object : nbPts += Me.AppendRhinoMeshObject(getter.Object(idxObject))
             End Select
@@ -270,8 +270,8 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
 		getter.SetDefaultNumber(1.0)
 		getter.SetDefault(1.0)
 		Select Case getter.GetDistance()
-			Case Rhino.IRhinoGet.result.distance : Return getter.Distance
-			' Only a typed number is clamped to at least 0.01.
+			' A picked distance and a typed number are both clamped to at least 0.01.
+			Case Rhino.IRhinoGet.result.distance : Return System.Math.Max(0.01, getter.Distance)
 			Case Rhino.IRhinoGet.result.number : Return System.Math.Max(0.01, getter.Number)
 			Case Else : Return Double.NaN
 		End Select
@@ -574,7 +574,7 @@ TAGGED:
         For Each tVertex As Vertex In Me
             ' The 0.0# format keeps one to two decimals, so 1.236 is written as 1.24. Only XYZ is
             ' saved.
-            Dim tFull As String = String.Format("{0:0.0#};{1:0.0#};{2:0.0#}", tVertex.X, tVertex.Y, tVertex.Z)
+            Dim tFull As String = String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.0#};{1:0.0#};{2:0.0#}", tVertex.X, tVertex.Y, tVertex.Z)
             Call tWriter.WriteLine(tFull)
         Next : Call tWriter.Close()
         Return True
@@ -594,6 +594,7 @@ TAGGED:
             End If
         Loop While 1
         Call tReader.Close()
+        Call DestroyCaches()
         Return True
     End Function
 #End Region

@@ -71,13 +71,13 @@ Namespace Components.Delaunay
 #Region "IComparable Interface"
         ''' <summary>
         ''' obj must be an Edge. A reversed pair compares equal (0). Other edges are ordered by
-        ''' Father, then by Mother.
+        ''' their lower vertex index, then by their higher one, so a reversed pair sorts together.
         ''' </summary>
         Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
             Dim iOther As Edge = obj
             If Me.Matches(iOther) Then Return 0
-            Dim hOrd As Integer = m_F.CompareTo(iOther.Father)
-            If hOrd = 0 Then Return m_M.CompareTo(iOther.Mother)
+            Dim hOrd As Integer = Min(m_F, m_M).CompareTo(Min(iOther.Father, iOther.Mother))
+            If hOrd = 0 Then Return Max(m_F, m_M).CompareTo(Max(iOther.Father, iOther.Mother))
             Return hOrd
         End Function
 #End Region

@@ -216,6 +216,7 @@ Namespace Components.Delaunay
         Public Function CastCopy() As Face Implements ICopyReferenceType(Of Face).CastCopy
             Dim hFace As New Face
             hFace.m_A = m_A : hFace.m_B = m_B : hFace.m_C = m_C : hFace.m_Cull = m_Cull
+            hFace.CC_u = CC_u : hFace.CC_v = CC_v : hFace.CC_r = CC_r
             ' Props is copied only when it exists.
             If m_Props IsNot Nothing Then hFace.m_Props = m_Props.CastCopy
             Return hFace

@@ -178,7 +178,7 @@ Public Class FaceServer
     Public Function NumericPropList(ByVal iPropertyExtractor As FacePropExtracter) As SmartDoubleArray
         Dim list As New SmartDoubleArray()
         If Me.Count = 0 Then Return list
-        list.Capacity = Me.Count
+        list.Count = Me.Count
         For i = 0 To Me.Count - 1
             list(i) = iPropertyExtractor.Invoke(m_T(i))
         Next
@@ -493,8 +493,8 @@ Public Class FaceServer
                 End If
                 Return False
             Case "Shader"
+                ' A new painter drops the mesh, which is painted again as it is rebuilt.
                 If PromptForPainter() Then
-                    Painter.Paint(Me, MeshManifestation)
                     cache_MeshManifestationObject.DestroyCache()
                 End If
                 Return False

@@ -333,6 +333,7 @@ Namespace Components.Guides
             Return RhUtil.RhinoApp.ActiveDoc.AddSurfaceObject(m_Sphere.RevSurfaceForm)
         End Function
         Public Overrides Sub RenderGuide(ByVal iPipeline As RMA.Rhino.MRhinoDisplayPipeline, ByVal iAttributes As RMA.Rhino.MDisplayPipelineAttributes)
+            If Not IsGuideVisible Then Return
             iPipeline.DrawBrep(m_Sphere.RevSurfaceForm.BrepForm, New OnColor(0, 0, 0), 4)
         End Sub
         Public Overrides Function Boundingbox() As OnBox
@@ -395,6 +396,7 @@ Namespace Components.Guides
 
 
         Public Overrides Sub RenderGuide(ByVal iPipeline As RMA.Rhino.MRhinoDisplayPipeline, ByVal iAttributes As RMA.Rhino.MDisplayPipelineAttributes)
+            If Not IsGuideVisible Then Return
             iPipeline.DrawBrep(m_Sphere.RevSurfaceForm.BrepForm, New OnColor(0, 0, 0), 1)
             Dim arrow As MRhinoArrowhead = New MRhinoArrowhead
             arrow.m_point = New On3dPoint(0, 0, 0)

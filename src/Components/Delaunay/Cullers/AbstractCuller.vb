@@ -208,8 +208,10 @@ Public MustInherit Class NakedEdgeDependantCuller
 
   Protected Overrides Function PreProcessIteration() As Boolean
     ' Nothing on the first pass, so the boundary from Prepare is kept. A shared edge between two
-    ' faces culled in one pass is added once by each face.
+    ' faces culled in one pass is added once by each face, and a boundary edge of a culled face
+    ' is listed again with the old boundary, so both drop out; the rest of the old boundary stays.
     If Not m_NewNakedEdges Is Nothing Then
+      m_NewNakedEdges.Add(m_NakedEdges)
       m_NewNakedEdges.RemoveDuplicates(True)
       m_NakedEdges = m_NewNakedEdges
     End If

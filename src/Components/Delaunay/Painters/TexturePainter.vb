@@ -43,6 +43,7 @@ Namespace Components.Delaunay.Painters
             ' The bitmap is written to disk on every paint, overwriting the previous file, and the
             ' texture refers to it only by file name.
             bmp.Save(TexturePath)
+            bmp.Dispose()
             Dim texture As New OnTexture
             texture.m_filename = TexturePath
             texture.m_mode = IOnTexture.MODE.decal_texture

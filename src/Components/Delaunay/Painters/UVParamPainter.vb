@@ -59,9 +59,9 @@ Namespace Components.Delaunay.Painters
                     strSize = g.MeasureString(str, font)
                     If v = True Then
                         g.FillRectangle(Brushes.Black, u, v_, size, size)
-                        g.DrawString(str, font, New SolidBrush(Color.White), u + size / 2.0F - strSize.Width / 2.0F, v_ + size / 2.0F - strSize.Height / 2.0F)
+                        g.DrawString(str, font, Brushes.White, u + size / 2.0F - strSize.Width / 2.0F, v_ + size / 2.0F - strSize.Height / 2.0F)
                     Else
-                        g.DrawString(str, font, New SolidBrush(Color.Black), u + size / 2.0F - strSize.Width / 2.0F, v_ + size / 2.0F - strSize.Height / 2.0F)
+                        g.DrawString(str, font, Brushes.Black, u + size / 2.0F - strSize.Width / 2.0F, v_ + size / 2.0F - strSize.Height / 2.0F)
                     End If
 
                     v = Not v
@@ -70,6 +70,7 @@ Namespace Components.Delaunay.Painters
                 ' each column begin with the opposite colour.
                 v = Not v
             Next
+            font.Dispose() : g.Dispose()
             Return bmp
         End Function
 
