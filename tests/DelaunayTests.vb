@@ -69,6 +69,9 @@ Public Class DelaunayTests
         Dim mesh As OnMesh = Session.Geometry(Of OnMesh)(2)
         Assert.Equal(3, mesh.m_F.Count)
         Assert.True(Enumerable.Range(0, mesh.m_V.Count).All(Function(i) mesh.m_V(i).x = 0))
+        ' The same plane through typed points.
+        Session.Run("PointCloud 0,0,0 0,1,5 0,2,0 0,3,5 0,4,1", "Delaunay", "1", "Guide", "Planar", "0,0,0", "0,1,0", "0,0,1", "Complete")
+        Assert.Equal(3, Session.Geometry(Of OnMesh)(2).m_F.Count)
     End Sub
 
     <Theory>

@@ -93,11 +93,13 @@ Namespace GUI
           Me.ToolTip.SetToolTip(Me, Me.Culler.InstanceDescription)
         Case Windows.Forms.MouseButtons.Left
           Me.ToolTip.Active = False
-          ' The flag is set for the first move while the button is held and cleared on MouseUp.
-          ' Later moves do not start another drag.
+          ' The flag is set for the first move while the button is held, so later moves do not
+          ' start another drag. The drag takes the button's release, so the flag is cleared when
+          ' DoDragDrop returns.
           If Me.m_Dragging Then Exit Sub
           Me.m_Dragging = True
           Me.DoDragDrop(Me, DragDropEffects.Move)
+          Me.m_Dragging = False
         Case Else
           Me.ToolTip.Active = False
       End Select

@@ -11,14 +11,14 @@ Namespace GUI
 #Region "conversion between primitives"
         ''' <summary>
         ''' Builds a plane at P1 with its x axis toward P2. The z axis stays world Z from World_xy,
-        ''' and y is x cross z. Example: P1=(0,0,0), P2=(1,0,0) gives x=(1,0,0), z=(0,0,1),
-        ''' y=(0,-1,0). The axes are unitized only after the cross product.
+        ''' and y is z cross x. Example: P1=(0,0,0), P2=(1,0,0) gives x=(1,0,0), z=(0,0,1),
+        ''' y=(0,1,0). The axes are unitized only after the cross product.
         ''' </summary>
         Public Shared Function OnPlaneThroughPoints(ByVal P1 As On3dPoint, ByVal P2 As On3dPoint) As OnPlane
             Dim iPlane As New OnPlane(OnPlane.World_xy)
             iPlane.origin = P1
             iPlane.xaxis = P2 - CType(P1, IOn3dPoint)
-            iPlane.yaxis = OnUtil.ON_CrossProduct(iPlane.xaxis, iPlane.zaxis)
+            iPlane.yaxis = OnUtil.ON_CrossProduct(iPlane.zaxis, iPlane.xaxis)
             iPlane.xaxis.Unitize()
             iPlane.yaxis.Unitize()
             iPlane.zaxis.Unitize()
@@ -139,6 +139,8 @@ Namespace GUI
             If rc <> IRhinoGet.result.point Then
                 Return Nothing
             End If
+            ' A typed point moves no mouse, so each result is refreshed from the picked point.
+            g_XDir.OnMouseMove(Nothing, 0UI, g_XDir.Point(), System.Drawing.Point.Empty)
 
             ' The y step needs both the origin and the x point picked in the step before.
             Dim g_YDir As New GetPlaneYDir(gOrigin.Point(), g_XDir._Result_Point, iPrompt3)
@@ -146,6 +148,7 @@ Namespace GUI
             If rc <> IRhinoGet.result.point Then
                 Return Nothing
             End If
+            g_YDir.OnMouseMove(Nothing, 0UI, g_YDir.Point(), System.Drawing.Point.Empty)
             Return g_YDir._Result_Plane
         End Function
 
@@ -178,6 +181,8 @@ Namespace GUI
                 Dim rc As IRhinoGet.result = rGetRadius.GetPoint()
                 Select Case rc
                     Case RMA.Rhino.IRhinoGet.result.point
+                        ' A typed point moves no mouse, so the sphere is refreshed from the picked point.
+                        rGetRadius.OnMouseMove(Nothing, 0UI, rGetRadius.Point(), System.Drawing.Point.Empty)
                         _Sphere = rGetRadius._Result_Sphere
                         Exit While
                     Case RMA.Rhino.IRhinoGet.result.number
@@ -199,6 +204,7 @@ Namespace GUI
             rGetBase.SetCommandPrompt(iPrompt3)
             Dim ret As RMA.Rhino.IRhinoGet.result = rGetBase.GetPoint()
             If ret = IRhinoGet.result.point Then
+                rGetBase.OnMouseMove(Nothing, 0UI, rGetBase.Point(), System.Drawing.Point.Empty)
                 Return rGetBase._Result_Sphere
             End If
             Return Nothing
@@ -207,8 +213,8 @@ Namespace GUI
 
 #Region "private classes for processing"
         ''' <summary>
-        ''' Results are refreshed on each mouse move. Callers read them after GetPoint returns a
-        ''' point.
+        ''' Results are refreshed on each mouse move, and by the callers from the picked point after
+        ''' GetPoint returns a point.
         ''' </summary>
         Public Class GetPlaneXDir
             Inherits RMA.Rhino.MRhinoGetPoint

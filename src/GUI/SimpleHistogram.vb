@@ -140,12 +140,14 @@ Namespace GUI
             Dim MaxHeight_Percent As Double = CDbl(Height) / CDbl(cache_Histogram.Cache.MaxHeight)
             Dim BarWidth As Double = CDbl(Width) / CDbl(BarCount)
 
+            Dim barBrush As New SolidBrush(BarColour)
             For i As Integer = 0 To cache_Histogram.Cache.L.GetUpperBound(0)
                 Dim rec As New Rectangle(Convert.ToInt32(i * BarWidth), Convert.ToInt32(Height - cache_Histogram.Cache.L(i) * MaxHeight_Percent), Convert.ToInt32(BarWidth), Convert.ToInt32(cache_Histogram.Cache.L(i) * MaxHeight_Percent))
-                e.Graphics.FillRectangle(New SolidBrush(BarColour), rec)
+                e.Graphics.FillRectangle(barBrush, rec)
                 ' Each bar's count is drawn at its left edge, 5 pixels from the top.
                 e.Graphics.DrawString(Convert.ToString(cache_Histogram.Cache.L(i)), Font, Brushes.Black, Convert.ToSingle(i * BarWidth), 5)
             Next
+            barBrush.Dispose()
         End Sub
 #End Region
     End Class

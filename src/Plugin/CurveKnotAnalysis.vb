@@ -97,7 +97,8 @@ Public Class CurveKnotAnalysis
       num_subdivisions += 1
       ReDim Preserve divided_parameters(num_subdivisions)
       divided_parameters(num_subdivisions) = next_param
-      next_param += 0.01
+      ' Counted, not summed, so rounding cannot push the last step past 1.0.
+      next_param = (num_subdivisions + 1) / 100.0
     Loop While next_param <= 1.0
 
     Dim normalized_arc_length_points As Double() = Nothing

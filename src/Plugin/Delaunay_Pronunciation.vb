@@ -16,6 +16,7 @@ Public Class Delaunay_Pronunciation
     ' Modal and owned by the Rhino main window, so the command waits until the dialog closes.
     Dim D_Dlg As GUI.DelaunayPronunciation = New GUI.DelaunayPronunciation()
     D_Dlg.ShowDialog(RMA.Rhino.RhUtil.RhinoApp.MainWnd())
+    D_Dlg.Dispose()
     ' Success is returned however the dialog is closed.
     Return IRhinoCommand.result.success
   End Function

@@ -17,7 +17,7 @@ Public Class Import3DVoronoiSolution : Inherits RMA.Rhino.MRhinoCommand
 
 Public Overrides Function RunCommand(ByVal context As RMA.Rhino.IRhinoCommandContext) As RMA.Rhino.IRhinoCommand.result
 
-Dim d As New OpenFileDialog
+Using d As New OpenFileDialog
 d.Title = "Location of 3DVoronoi file"
 d.FileName = "3DVoronoiSolution"
 d.Filter = "3DVoronoi solution (*.3dv)|*.3dv"
@@ -100,6 +100,7 @@ Select Case d.ShowDialog
         End If
     Case Else : Return RMA.Rhino.IRhinoCommand.result.cancel
 End Select
+End Using
 'make in invalid
 RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.Regen()
 

@@ -25,6 +25,7 @@ Public Class Voronoi_Pronunciation
         ' is closed.
         Dim form As New VoronoiPronunciation
         form.ShowDialog(RhinoApp.MainWnd)
+        form.Dispose()
         Return IRhinoCommand.result.success
     End Function
 

@@ -323,16 +323,14 @@ Namespace Rhino
         End Sub
 
         ''' <summary>
-        ''' A typed point moves the mouse there, is drawn, and is picked.
+        ''' A typed point is picked as it is: the mouse does not move, so OnMouseMove and
+        ''' DynamicDraw are not called.
         ''' </summary>
         Public Function GetPoint() As IRhinoGet.result
             Return Ask(Function(text)
                            Dim p As On3dPoint = ParsePoint(text)
                            If p Is Nothing Then Return NumberIfAccepted(text)
                            If m_Constraint IsNot Nothing Then p = m_Constraint.ClosestPointTo(p)
-                           Dim vp As New MRhinoViewport()
-                           OnMouseMove(vp, 0UI, p, Drawing.Point.Empty)
-                           DynamicDraw(IntPtr.Zero, vp, p)
                            m_Point = p
                            Return IRhinoGet.result.point
                        End Function)
