@@ -29,4 +29,17 @@ Public Class SmartArrayTests
         keepOne.RemoveSortedDuplicates(False)
         Assert.Equal({1, 2, 5}, Values(keepOne))
     End Sub
+
+    <Fact>
+    Public Sub AddContainsAndCopyToKeepToTheLiveItems()
+        Dim source As SmartInt32Array = Make(1, 2, 3)
+        source.RemoveLast_N_Items(1)
+        Assert.False(source.Contains(3))
+        Dim target As New SmartInt32Array()
+        target.Add(New Integer() {})
+        target.Add(source)
+        Assert.Equal({1, 2}, Values(target))
+        Dim copied(0) As Integer
+        Call New SmartInt32Array().CopyTo(copied, 0)
+    End Sub
 End Class

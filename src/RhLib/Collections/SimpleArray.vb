@@ -92,7 +92,9 @@ Namespace RhLib.Collections
             Me.m_Sorted = False
         End Sub
         Public Overridable Overloads Sub Add(ByVal nObjects() As T) Implements ISimpleArray(Of T).Add
-            ' Grows to the exact size needed, with no spare slots, unlike GrowBuffer.
+            ' Grows to the exact size needed, with no spare slots, unlike GrowBuffer. Nothing to
+            ' add leaves the array as it is.
+            If nObjects.Length = 0 Then Return
             If (Me.Count + nObjects.Length) > Me.Capacity Then
                 Me.Capacity = (Me.Count + nObjects.Length)
             End If
@@ -101,7 +103,10 @@ Namespace RhLib.Collections
             Me.m_Sorted = False
         End Sub
         Public Overridable Overloads Sub Add(ByVal iOther As ISimpleArray(Of T)) Implements ISimpleArray(Of T).Add
-            Add(iOther.LocalArray)
+            ' Only the other array's live items, not the spare slots of its buffer.
+            Dim items(iOther.Count - 1) As T
+            If iOther.Count > 0 Then Array.Copy(iOther.LocalArray, items, iOther.Count)
+            Add(items)
         End Sub
 
         Public Sub Insert(ByVal nObject As T, ByVal AtIndex As Integer) Implements ISimpleArray(Of T).Insert
@@ -331,11 +336,12 @@ Namespace RhLib.Collections
 
         Public Overridable Function Contains(ByVal item As T) As Boolean Implements System.Collections.Generic.ICollection(Of T).Contains
             If Me.m_Count = 0 Then Return False
-            Return (Array.IndexOf(Me.m_T, item) >= 0)
+            Return (Array.IndexOf(Me.m_T, item, 0, Me.m_Count) >= 0)
         End Function
 
         Public Overridable Sub CopyTo(ByVal array() As T, ByVal arrayIndex As Integer) Implements System.Collections.Generic.ICollection(Of T).CopyTo
-            ' MINIMIZE THE ARRAY AND THEN COPY 
+            ' MINIMIZE THE ARRAY AND THEN COPY; an empty array has nothing to copy
+            If Me.m_Count = 0 Then Return
             Shrink()
             ' Shrink above trims the buffer to Count so exactly the live items are copied. Spare
             ' capacity is released as a side effect.
@@ -381,11 +387,13 @@ Namespace RhLib.Collections
         ' YES, REMOVES BY NULLING
         Public Overridable Function Remove(ByVal item As T) As Boolean Implements System.Collections.Generic.ICollection(Of T).Remove
             ' Every match is marked with SetNull, then one compaction pass drops all null items,
-            ' including ones that were already null before the call.
+            ' including ones that were already null before the call. Each search starts past the
+            ' last match, so an item equal to the null marker is counted once.
             If Me.m_Count = 0 Then Return False
             Dim c As Integer = 0
+            Dim ind As Integer = -1
             Do
-                Dim ind As Integer = Array.IndexOf(Me.m_T, item)
+                ind = Array.IndexOf(Me.m_T, item, ind + 1, Me.m_Count - ind - 1)
                 If ind < 0 Then Exit Do
                 SetNull(ind)
                 c += 1
@@ -470,7 +478,8 @@ Namespace RhLib.Collections
             Dim iAt As Integer
             Dim c As Integer
             ' Items of this array that AreSimilar to any item of iOther are marked null, then
-            ' compacted out, and the buffer is trimmed to Count.
+            ' compacted out, and the buffer is trimmed to Count. Returns how many items went.
+            Dim before As Integer = Me.Count
             For iAt = 0 To Me.Count - 1
                 For c = 0 To iOther.Count - 1
                     If AreSimilar(Me(iAt), iOther(c)) = True Then SetNull(iAt)
@@ -478,6 +487,7 @@ Namespace RhLib.Collections
             Next
             RemoveNulls()
             Shrink()
+            Return before - Me.Count
         End Function
 #End Region
 

@@ -73,7 +73,7 @@ Public Class ColorGradientGrip
 
  Public Overridable Property Color() As Drawing.Color
   Get
-   Return Drawing.Color.FromArgb(Me.m_R, Me.m_G, Me.m_B)
+   Return Drawing.Color.FromArgb(Me.m_A, Me.m_R, Me.m_G, Me.m_B)
   End Get
   Set(ByVal value As Drawing.Color)
    R = value.R

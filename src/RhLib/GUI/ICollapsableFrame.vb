@@ -99,6 +99,7 @@ Public MustInherit Class ICollapsableFrame
   If Enabled Then
    pen = New Pen(ForeColor)
    m_Graphics.DrawPath(pen, m_BorderPath)
+   pen.Dispose()
   Else
    ' This matrix maps the 10x10 square onto itself shifted by (1,1), so it is a pure one-pixel
    ' translation. The light copy drawn offset, then the dark copy drawn in place, give an engraved
@@ -107,14 +108,16 @@ Public MustInherit Class ICollapsableFrame
 
    pen = New Pen(SystemColors.ControlLightLight)
    m_Graphics.DrawPath(pen, m_BorderPath)
+   pen.Dispose()
    m_Graphics.ResetTransform()
 
    pen = New Pen(SystemColors.ControlDark)
    m_Graphics.DrawPath(pen, m_BorderPath)
+   pen.Dispose()
   End If
 
   '' Draw the Title
-  If Not ((m_Title Is Nothing) OrElse (m_Title.Length = 0)) Then 'Draw a label
+  If m_DrawTitle AndAlso Not ((m_Title Is Nothing) OrElse (m_Title.Length = 0)) Then 'Draw a label
    Dim s As SizeF = m_Graphics.MeasureString(m_Title, Font)
    ' This clears an 8-pixel strip behind the title so the border line does not run through the
    ' text.
@@ -186,6 +189,7 @@ Public MustInherit Class ICollapsableFrame
   End Get
   Set(ByVal value As Boolean)
    m_DrawTitle = value
+   ComputeUI()
   End Set
  End Property
 
@@ -264,6 +268,7 @@ Public Class CollapseTextBlock
   End Get
   Set(ByVal value As String)
    m_Text = value
+   ComputeUI()
   End Set
  End Property
 End Class

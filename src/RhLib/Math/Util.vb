@@ -87,7 +87,8 @@ Namespace RhLib.Math
             RootTerm = System.Math.Sqrt(RootTerm)
             RootTerm *= 0.5
 
-            Return System.Math.Asin(1 / RootTerm)
+            ' The half chord of unit vectors is the sine of half the apex angle.
+            Return 2 * System.Math.Asin(System.Math.Min(RootTerm, 1.0))
         End Function
 
         Public Function Angle_DotProduct(ByVal A As On3dVector, ByVal B As On3dVector) As Double
@@ -212,8 +213,9 @@ Namespace RhLib.Math
             'scale this angle down so that any angle between 0 and 180 is between 0 and 1.
             ANormalToLight = ANormalToLight / PI
 
-            'scale the angle according to the strength factor.  If Angle was 1, then it is now scaled to Strength
-            Strength *= ANormalToLight
+            'scale the strength by how far the normal faces the light: an angle of 0 gets all of
+            'Strength, an angle near 1 almost none
+            Strength *= (1 - ANormalToLight)
 
             'and then do what we need to do for both.
             iColor.SetFractionalRGB(R + (iLightColor.FractionRed * Strength), G + (iLightColor.FractionGreen * Strength), B + (iLightColor.FractionBlue * Strength))
@@ -320,11 +322,12 @@ Namespace RhLib.Math
             Dim AltSeparation As Double = (iNormal.x - iLight.x) ^ 2 + (iNormal.y - iLight.y) ^ 2 + (iNormal.z - iLight.z) ^ 2
             AltSeparation = System.Math.Sqrt(AltSeparation)
             Clip(AltSeparation, 0.5, 1.5)
-            ' With Strength 0.2 this factor runs from 1.1 at distance 0.5 to 0.9 at distance 1.5.
-            AltSeparation = 1 - (Strength * (AltSeparation - 1))
+            ' As in the single-precision overload: with Strength 0.2 this factor stays within
+            ' -0.1..0.1, and a negative factor brightens the colour.
+            AltSeparation = Strength * (AltSeparation - 1)
 
             'and then do what we need to do for both.
-            iColor.SetFractionalRGB(R + (iLightColor.FractionRed * AltSeparation), G + (iLightColor.FractionGreen * AltSeparation), B + (iLightColor.FractionBlue * AltSeparation))
+            iColor.SetFractionalRGB(R - (iLightColor.FractionRed * AltSeparation), G - (iLightColor.FractionGreen * AltSeparation), B - (iLightColor.FractionBlue * AltSeparation))
 
         End Sub
 
