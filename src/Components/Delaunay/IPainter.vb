@@ -14,6 +14,12 @@ Namespace Components.Delaunay
                 ' whenever vertices are added or removed.
                 iMesh.m_C = New ArrayOnColor(iMesh.m_V.Count)
             End Sub
+            ''' <summary>
+            ''' Where value lies between min and max, from 0 to 1; a flat range (max = min) gives 0.
+            ''' </summary>
+            Public Shared Function Fraction(ByVal value As Double, ByVal min As Double, ByVal max As Double) As Double
+                Return If(max > min, (value - min) / (max - min), 0)
+            End Function
         End Class
     End Interface
 End Namespace

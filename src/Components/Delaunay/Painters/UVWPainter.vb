@@ -48,9 +48,9 @@ Namespace Components.Delaunay.Painters
 
                 ' Each axis is scaled to 0..1 across the cloud's extent; for example, x = 15 in a
                 ' box from 10 to 30 gives u = 0.25. A flat axis gives 0.
-                u = If(bbox.m_max.x > bbox.m_min.x, (x - bbox.m_min.x) / (bbox.m_max.x - bbox.m_min.x), 0)
-                v = If(bbox.m_max.y > bbox.m_min.y, (y - bbox.m_min.y) / (bbox.m_max.y - bbox.m_min.y), 0)
-                w = If(bbox.m_max.z > bbox.m_min.z, (z - bbox.m_min.z) / (bbox.m_max.z - bbox.m_min.z), 0)
+                u = IPainter.Util.Fraction(x, bbox.m_min.x, bbox.m_max.x)
+                v = IPainter.Util.Fraction(y, bbox.m_min.y, bbox.m_max.y)
+                w = IPainter.Util.Fraction(z, bbox.m_min.z, bbox.m_max.z)
 
                 Dim col As New RMA.OpenNURBS.OnColor
                 col.SetFractionalRGB(u, v, w)

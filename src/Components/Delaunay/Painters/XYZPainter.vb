@@ -12,9 +12,9 @@ Public Class XYZPainter
 
             ' Each coordinate becomes its fraction of the mesh bounding box. With x from 0 to 10,
             ' x = 2.5 gives red 0.25. A flat axis gives 0.
-            Dim r = If(box.m_max.x > box.m_min.x, (h - box.m_min.x) / (box.m_max.x - box.m_min.x), 0)
-            Dim g = If(box.m_max.y > box.m_min.y, (s - box.m_min.y) / (box.m_max.y - box.m_min.y), 0)
-            Dim b = If(box.m_max.z > box.m_min.z, (l - box.m_min.z) / (box.m_max.z - box.m_min.z), 0)
+            Dim r = IPainter.Util.Fraction(h, box.m_min.x, box.m_max.x)
+            Dim g = IPainter.Util.Fraction(s, box.m_min.y, box.m_max.y)
+            Dim b = IPainter.Util.Fraction(l, box.m_min.z, box.m_max.z)
 
             Dim xColor As New RMA.OpenNURBS.OnColor()
             xColor.SetFractionalRGB(r, g, b)
