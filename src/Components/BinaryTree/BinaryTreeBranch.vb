@@ -407,7 +407,7 @@ Namespace Components.BinaryTree
         ''' Only direct children are tested against the filter. They are set to Nothing inside the
         ''' loop and compacted afterwards, so iC stays aligned with the positions being tested.
         ''' </summary>
-        Public Sub DestoyBranches(ByVal Filter As BranchFilter)
+        Public Sub DestroyBranches(ByVal Filter As BranchFilter)
             'replace each child branch that responds positively to the given branch filter with a NULL value...
             For iC As Integer = 0 To Me.Count - 1
                 If Filter.Invoke(Me.At(iC).NonGenericInstance) Then Me.At(iC) = Nothing

@@ -1,6 +1,5 @@
 Imports PointConstruct.RhLib
 Imports PointConstruct.RhLib.Collections
-Imports PointConstruct.RhLib.Geometry
 Imports RMA.OpenNURBS
 Imports RMA.Rhino
 
@@ -127,8 +126,7 @@ Namespace Components.BinaryTree
         End Sub
 
         Protected Overrides Function ProcessInstance() As Process
-            Dim mProcess As New BinaryProcess(Me)
-            Return mProcess
+            Return New BinaryProcess(Me)
         End Function
 
         Protected Overrides Sub Recover()
@@ -199,8 +197,8 @@ Namespace Components.BinaryTree
                 iGetter.AddCommandOption(New MRhinoCommandOptionName("AreaThreshold"), New MRhinoCommandOptionValue("Inactive"))
             End If
 
-            ' The underrun toggles are only offered when this check on the options passes.
-            If SubdivisionOptions(CType(3, IRecursiveElement.SubDEvent)) Then
+            ' The underrun toggles are only offered while both the sample and the size events are on.
+            If SubdivisionOptions(IRecursiveElement.SubDEvent.SampleCount Or IRecursiveElement.SubDEvent.BranchSize) Then
                 Dim mOption0 As New MRhinoCommandOptionValue("No")
                 Dim mOption1 As New MRhinoCommandOptionValue("Yes")
                 iGetter.AddCommandOptionToggle(New MRhinoCommandOptionName("PreventSampleUnderrun") _
@@ -259,7 +257,7 @@ Namespace Components.BinaryTree
         End Function
 
         Protected Function PromptForAreaThreshold() As Boolean
-            Dim mGetNumer As MRhinoGetNumber
+            Dim mGetNumber As MRhinoGetNumber
             Dim mGetDist As MRhinoGetDistance
             Dim mOption As String
             Dim mIndicatesNumber As Boolean
@@ -271,22 +269,22 @@ Namespace Components.BinaryTree
             ' unchanged.
             While True
                 If mIndicatesNumber = True Then
-                    mGetNumer = New MRhinoGetNumber
-                    mGetNumer.SetCommandPrompt("Area threshold")
-                    mGetNumer.AddCommandOption(New MRhinoCommandOptionName("Disable"))
-                    mGetNumer.AddCommandOption(New MRhinoCommandOptionName("ByEdgeLength"))
-                    mGetNumer.SetDefaultNumber(SubdivisionOptions.SizeThreshold)
+                    mGetNumber = New MRhinoGetNumber
+                    mGetNumber.SetCommandPrompt("Area threshold")
+                    mGetNumber.AddCommandOption(New MRhinoCommandOptionName("Disable"))
+                    mGetNumber.AddCommandOption(New MRhinoCommandOptionName("ByEdgeLength"))
+                    mGetNumber.SetDefaultNumber(SubdivisionOptions.SizeThreshold)
                     ' Only the number prompt enforces MinimumAllowedSize; the edge-length prompt
                     ' sets no lower limit.
-                    mGetNumer.SetLowerLimit(SubdivisionOptions.MinimumAllowedSize)
-                    Select Case mGetNumer.GetNumber
+                    mGetNumber.SetLowerLimit(SubdivisionOptions.MinimumAllowedSize)
+                    Select Case mGetNumber.GetNumber
                         Case IRhinoGet.result.number
-                            SubdivisionOptions.SizeThreshold = mGetNumer.Number
+                            SubdivisionOptions.SizeThreshold = mGetNumber.Number
                             ' Entering a threshold here also turns the BranchSize flag on.
                             SubdivisionOptions.SubDivisionEvent = SubdivisionOptions.SubDivisionEvent Or IRecursiveElement.SubDEvent.BranchSize
                             Return True
                         Case IRhinoGet.result.option
-                            mOption = mGetNumer.Option.m_english_option_name
+                            mOption = mGetNumber.Option.m_english_option_name
                             If mOption = "Disable" Then
                                 ' Disable only clears the BranchSize flag; the stored threshold is
                                 ' kept for when it is enabled again.
@@ -371,12 +369,12 @@ Namespace Components.BinaryTree
                 mEdges = GetBRepNakedEdges(element)
                 If mEdges Is Nothing = False Then
                     For Each Edge As OnCurve In mEdges
-                        Dim ByEuler As New OnPolyline
+                        Dim mPolyline As New OnPolyline
 
                         ' Only naked edges that are polylines are kept; any other curve is dropped
                         ' without notice.
-                        If Edge.IsPolyline(ByEuler) > 0 Then
-                            mReturn.Add(ByEuler)
+                        If Edge.IsPolyline(mPolyline) > 0 Then
+                            mReturn.Add(mPolyline)
                         End If
                     Next
                 End If
@@ -585,8 +583,7 @@ Namespace Components.BinaryTree
         End Sub
 
         Protected Overrides Function ProcessInstance() As Process
-            Dim mProcess As New BinaryProcess(Me)
-            Return mProcess
+            Return New BinaryProcess(Me)
         End Function
 
         Protected Overrides Sub Recover()
@@ -648,7 +645,7 @@ Namespace Components.BinaryTree
                 iGetter.AddCommandOption(New MRhinoCommandOptionName("VolumeThreshold"), New MRhinoCommandOptionValue("Inactive"))
             End If
 
-            If SubdivisionOptions(CType(3, IRecursiveElement.SubDEvent)) Then
+            If SubdivisionOptions(IRecursiveElement.SubDEvent.SampleCount Or IRecursiveElement.SubDEvent.BranchSize) Then
                 Dim mOption0 As New MRhinoCommandOptionValue("No")
                 Dim mOption1 As New MRhinoCommandOptionValue("Yes")
                 iGetter.AddCommandOptionToggle(New MRhinoCommandOptionName("PreventSampleUnderrun") _
@@ -699,7 +696,7 @@ Namespace Components.BinaryTree
         End Function
 
         Protected Function PromptForVolumeThreshold() As Boolean
-            Dim mGetNumer As MRhinoGetNumber
+            Dim mGetNumber As MRhinoGetNumber
             Dim mGetDist As MRhinoGetDistance
             Dim mOption As String
             Dim mIndicatesNumber As Boolean
@@ -707,20 +704,20 @@ Namespace Components.BinaryTree
             mIndicatesNumber = True
             While True
                 If mIndicatesNumber = True Then
-                    mGetNumer = New MRhinoGetNumber
-                    mGetNumer.SetCommandPrompt("Volume threshold")
-                    mGetNumer.AddCommandOption(New MRhinoCommandOptionName("Disable"))
-                    mGetNumer.AddCommandOption(New MRhinoCommandOptionName("ByEdgeLength"))
-                    mGetNumer.SetDefaultNumber(SubdivisionOptions.SizeThreshold)
+                    mGetNumber = New MRhinoGetNumber
+                    mGetNumber.SetCommandPrompt("Volume threshold")
+                    mGetNumber.AddCommandOption(New MRhinoCommandOptionName("Disable"))
+                    mGetNumber.AddCommandOption(New MRhinoCommandOptionName("ByEdgeLength"))
+                    mGetNumber.SetDefaultNumber(SubdivisionOptions.SizeThreshold)
                     ' As in the quad tree, only the number prompt enforces MinimumAllowedSize.
-                    mGetNumer.SetLowerLimit(SubdivisionOptions.MinimumAllowedSize)
-                    Select Case mGetNumer.GetNumber
+                    mGetNumber.SetLowerLimit(SubdivisionOptions.MinimumAllowedSize)
+                    Select Case mGetNumber.GetNumber
                         Case IRhinoGet.result.number
-                            SubdivisionOptions.SizeThreshold = mGetNumer.Number
+                            SubdivisionOptions.SizeThreshold = mGetNumber.Number
                             SubdivisionOptions.SubDivisionEvent = SubdivisionOptions.SubDivisionEvent Or IRecursiveElement.SubDEvent.BranchSize
                             Return True
                         Case IRhinoGet.result.option
-                            mOption = mGetNumer.Option.m_english_option_name
+                            mOption = mGetNumber.Option.m_english_option_name
                             If mOption = "Disable" Then
                                 SubdivisionOptions.SubDivisionEvent = SubdivisionOptions.SubDivisionEvent And Not IRecursiveElement.SubDEvent.BranchSize
                                 Return True

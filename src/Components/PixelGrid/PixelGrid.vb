@@ -406,8 +406,7 @@ Namespace Components.PixelGrid
         Public Overrides ReadOnly Property BoundingBox() As OnBox
             Get
                 If cache_MeshManifestation.IsCache Then
-                    Dim cBox As New OnBox(cache_MeshManifestation.Cache.BoundingBox())
-                    Return cBox
+                    Return New OnBox(cache_MeshManifestation.Cache.BoundingBox())
                 Else
                     Return MyBase.BoundingBox
                 End If
@@ -416,8 +415,7 @@ Namespace Components.PixelGrid
 
         Protected Overrides Function ComputeBoundingbox() As OnBox
             If cache_MeshManifestation.IsCache Then
-                Dim cBox As New OnBox(cache_MeshManifestation.Cache.BoundingBox())
-                Return cBox
+                Return New OnBox(cache_MeshManifestation.Cache.BoundingBox())
             Else
                 Return VertexServer.UVWBoundingBox
             End If
@@ -431,7 +429,7 @@ Namespace Components.PixelGrid
         Protected Overrides Function ComputeMeshManifestation() As OnMesh
             Dim cMesh As New OnMesh(Me.Count, Me.Count * 4, False, False)
             Dim iVertex As Integer = -1
-            Dim iTriangle As Integer = -1
+            Dim iFace As Integer = -1
             'Compute grid
             For Each pCell As Pixel In Me
                 If pCell.Count = 0 Then Continue For
@@ -450,9 +448,9 @@ Namespace Components.PixelGrid
                 cMesh.SetVertex(iVertex, New On3fPoint(Convert.ToSingle(pCell.Box.m_max.x), Convert.ToSingle(pCell.Box.m_max.y), 0))
                 iVertex += 1
                 cMesh.SetVertex(iVertex, New On3fPoint(Convert.ToSingle(pCell.Box.m_min.x), Convert.ToSingle(pCell.Box.m_max.y), 0))
-                iTriangle += 1
+                iFace += 1
                 ' The quad uses the four vertices just set, in counter-clockwise order from m_min.
-                cMesh.SetQuad(iTriangle, iVertex - 3, iVertex - 2, iVertex - 1, iVertex - 0)
+                cMesh.SetQuad(iFace, iVertex - 3, iVertex - 2, iVertex - 1, iVertex - 0)
             Next
 
             Me.VertexServer.Guide.Unproject(cMesh)
@@ -694,7 +692,7 @@ Namespace Components.PixelGrid
         End Sub
 
         Protected Overrides Function ProcessInstance() As IPointConstructAlgorithm.AbstractPointConstructAlgorithm(Of Pixel).Process
-            Return New PixelGridAlgorithm(Me)
+            Return New PixelGridProcess(Me)
         End Function
 
         Protected Overrides Sub Recover()
@@ -703,7 +701,7 @@ Namespace Components.PixelGrid
 
 #Region "Process"
 
-        Public Class PixelGridAlgorithm
+        Public Class PixelGridProcess
             Inherits IPointConstructAlgorithm.AbstractPointConstructAlgorithm(Of Pixel).Process
             Protected m_PixelGrid As PixelGrid
 

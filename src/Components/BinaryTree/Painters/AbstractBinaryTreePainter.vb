@@ -27,29 +27,29 @@ Namespace Components.BinaryTree.Painters
             If TypeOf construct Is QuadTree Then
                 Dim quadTreeTarget As QuadTree = CType(construct, QuadTree)
 
-                Dim leafes As SmartArray(Of QuadTreeBranch) = quadTreeTarget.Root.ComposeLeafList()
+                Dim leaves As SmartArray(Of QuadTreeBranch) = quadTreeTarget.Root.ComposeLeafList()
 
-                For Each branch As QuadTreeBranch In leafes
+                For Each branch As QuadTreeBranch In leaves
                     Me.PreProcess(branch)
                 Next
 
                 Me.FinalizePreProcess()
 
-                For Each branch As QuadTreeBranch In leafes
+                For Each branch As QuadTreeBranch In leaves
                     Me.PostProcess(branch)
                 Next
             ElseIf TypeOf construct Is OcTree Then
                 Dim ocTreeTarget As OcTree = CType(construct, OcTree)
 
-                Dim leafes As SmartArray(Of OcTreeBranch) = ocTreeTarget.Root.ComposeLeafList()
+                Dim leaves As SmartArray(Of OcTreeBranch) = ocTreeTarget.Root.ComposeLeafList()
 
-                For Each branch As OcTreeBranch In leafes
+                For Each branch As OcTreeBranch In leaves
                     Me.PreProcess(branch)
                 Next
 
                 Me.FinalizePreProcess()
 
-                For Each branch As OcTreeBranch In leafes
+                For Each branch As OcTreeBranch In leaves
                     Me.PostProcess(branch)
                 Next
             End If
@@ -88,7 +88,7 @@ Namespace Components.BinaryTree.Painters
                 att.m_nMeshWireThickness = 1
 
                 ' Quadtree cells are flat, so their wires are turned off.
-                if TypeOf construct Is QuadTree then
+                If TypeOf construct Is QuadTree Then
                     att.m_nMeshWireThickness = 0
                 End If
 
