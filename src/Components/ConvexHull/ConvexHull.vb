@@ -102,7 +102,7 @@ Public Class ConvexHull
                 Dim bWasFound(VertexServer.Count - 1) As Boolean
                 Dim iCurrentVertex As Integer = iStartVertex
 
-                Do While 1
+                Do
 
                     Dim iTestVertex As Integer = -1
                     Dim iCrossProduct As Double

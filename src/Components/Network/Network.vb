@@ -320,7 +320,7 @@ Namespace Components.Network
     ''' added to iBaseIndex.
     ''' </summary>
     Private Function ComputeConnectivity(ByVal iBaseIndex As Integer, ByVal iPixels As RhLib.Collections.SmartArray(Of Pixel), ByVal iMaxDistance As Double) As Integer
-      Dim Count As Integer = 0
+      Dim Added As Integer = 0
       ' Initialize the maxdistance.
       iMaxDistance *= iMaxDistance
 
@@ -331,12 +331,12 @@ Namespace Components.Network
           dist = Me.VertexServer(iBaseIndex).Distance_uvw2(Me.VertexServer(index))
           If dist <= iMaxDistance Then
             Me(iBaseIndex).AddLink(Me(index), Math.Sqrt(dist))
-            Count += 1
+            Added += 1
           End If
         Next
       Next
 
-      Return Count
+      Return Added
     End Function
 
     ''' <summary>
@@ -347,26 +347,25 @@ Namespace Components.Network
       ' Initialize the maxdistance.
       iMaxDistance = Math.Min(iMaxDistance, Me.VertexServer.UVWBoundingBox.Diagonal().Length)
 
-      Dim Count As Integer = 0
       ' Each vertex only adds links outward from itself. Its neighbours add the reverse links on
       ' their own turn, so pairs appear twice until Recover removes one.
       For Each Pix As Pixel In iGrid
         If Pix.Count > 0 Then
           ' Local group around the pixel.
-          Dim l1 As RhLib.Collections.SmartArray(Of Pixel) = iGrid.GetLocalGroup(Pix)
+          Dim LocalGroup As RhLib.Collections.SmartArray(Of Pixel) = iGrid.GetLocalGroup(Pix)
           For Each index As Integer In Pix
-            ComputeConnectivity(index, l1, iMaxDistance)
+            ComputeConnectivity(index, LocalGroup, iMaxDistance)
           Next
 
-          Dim r1 As RhLib.Collections.SmartArray(Of Pixel)
+          Dim RemoteGroup As RhLib.Collections.SmartArray(Of Pixel)
           Dim n As Integer = 1
           Dim Established As Boolean
           ' Rings grow outward while their radius fits within the limit. An empty ring does not
           ' end the search.
           While iGrid.ClusterLevelRadius(n) <= iMaxDistance
             n += 1
-            r1 = iGrid.GetRemoteGroup(Pix, n)
-            If r1.Count > 0 Then
+            RemoteGroup = iGrid.GetRemoteGroup(Pix, n)
+            If RemoteGroup.Count > 0 Then
               Established = False
               For Each index As Integer In Pix
                 ' Ensure not maxed.
@@ -374,7 +373,7 @@ Namespace Components.Network
                   ' Do nothing.
                 Else
                   Established = True
-                  ComputeConnectivity(index, r1, iMaxDistance)
+                  ComputeConnectivity(index, RemoteGroup, iMaxDistance)
                 End If
               Next
 
@@ -410,8 +409,7 @@ Namespace Components.Network
       If Me.MaxLength = Double.MaxValue Then Me.MaxLength = Me.VertexServer.UVWBoundingBox.Diagonal.Length / 10
     End Sub
     Protected Overrides Function ProcessInstance() As IPointConstructAlgorithm.AbstractPointConstructAlgorithm(Of NetworkNode).Process
-      Dim p As New NetworkProcess(Me)
-      Return p
+      Return New NetworkProcess(Me)
     End Function
     Protected Overrides Sub Recover()
       ' Runs after processing: one direction per pair is dropped before colouring.

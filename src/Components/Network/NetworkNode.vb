@@ -21,7 +21,7 @@ Namespace Components.Network
             '* Implementation
             '**************************************************************
             m_Index = nIndex
-            m_Node = nOwner.VertexServer(nIndex)
+            m_Vertex = nOwner.VertexServer(nIndex)
         End Sub
 
 #Region " Properties "
@@ -32,15 +32,15 @@ Namespace Components.Network
             End Get
         End Property
 
-        Protected m_Node As Vertex
+        Protected m_Vertex As Vertex
         Public ReadOnly Property Vertex() As Vertex
             Get
-                Return m_Node
+                Return m_Vertex
             End Get
         End Property
         Public ReadOnly Property Coordinate() As On3dPoint
             Get
-                Return m_Node.UVWPoint
+                Return m_Vertex.UVWPoint
             End Get
         End Property
 
@@ -64,8 +64,6 @@ Namespace Components.Network
             Dim IsContinued_Downstream As Boolean
 
             'floating-point variables
-            Dim d As Double = iMaxDistance
-            Dim dSquare As Double = d * d
             Dim dLimit As Double = iMaxDistance
 
             'vector variables
@@ -103,7 +101,7 @@ Namespace Components.Network
                     w = Me.Index + i
 
                     'v ~ u delta
-                    If w < iNetwork.Count Then v = iNetwork(w).m_Node.U - m_Node.U
+                    If w < iNetwork.Count Then v = iNetwork(w).m_Vertex.U - m_Vertex.U
 
                     '****************************************
                     'check.u.delta
@@ -117,7 +115,7 @@ Namespace Components.Network
                         '
                         'u ~ distance
                         '
-                        u = m_Node.Distance_uvw2(iNetwork(w).m_Node)
+                        u = m_Vertex.Distance_uvw2(iNetwork(w).m_Vertex)
 
                         '****************************************
                         'check.distance
@@ -132,7 +130,7 @@ Namespace Components.Network
                 'upstream vector: the same U bound, towards the lower indices
                 If IsContinued_Upstream Then
                     w = Me.Index - i
-                    If w < 0 OrElse m_Node.U - iNetwork(w).m_Node.U > dLimit Then IsContinued_Upstream = False
+                    If w < 0 OrElse m_Vertex.U - iNetwork(w).m_Vertex.U > dLimit Then IsContinued_Upstream = False
                 End If
             Loop
             'trim ArrayList to size

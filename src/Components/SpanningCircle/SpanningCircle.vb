@@ -196,11 +196,7 @@ Public Class SpanningCircle
         oCircle = CreateCircle(iPts(ci), iPts(cj), iPts(ck))
         ' The loop ends when the furthest point is one of the three defining points or lies inside
         ' the circle. Each pass grows the circle, so no triple comes back.
-        Dim iLoop As Integer = -1
-
         Do
-            iLoop += 1
-
             ck_t = FindFurthestPoint(iPts, oCircle)
             If ck_t = ci Or ck_t = cj Or ck_t = ck Then
                 Exit Do

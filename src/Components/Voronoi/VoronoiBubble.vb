@@ -1,4 +1,3 @@
-Imports PointConstruct.RhLib.Geometry
 Imports PointConstruct.RhLib.Collections
 Imports PointConstruct.RhLib.Caching
 Imports RMA.OpenNURBS
@@ -15,7 +14,7 @@ Public Class VoronoiBubble
 #End Region
 #Region " Constructors / Destructor / Disposal "
     Public Sub New(ByVal iReader As System.IO.BinaryReader, ByRef Success As Boolean)
-        Success = ReadFrom3dvDile(iReader)
+        Success = ReadFrom3dvFile(iReader)
     End Sub
     Public Sub New(ByVal nSite As On3dPoint, ByVal nBox As OnBoundingBox)
         m_Site = nSite
@@ -96,7 +95,7 @@ Public Class VoronoiBubble
 #Region "Low level i/o"
     Public Function WriteTo3dvFile(ByVal iWriter As IO.BinaryWriter) As Boolean
         ' Layout is an Int32 facet count, the site as three doubles, then each facet.
-        ' ReadFrom3dvDile reads in exactly this order. The colour is not stored.
+        ' ReadFrom3dvFile reads in exactly this order. The colour is not stored.
         iWriter.Write(Count)
         iWriter.Write(m_Site.x)
         iWriter.Write(m_Site.y)
@@ -108,7 +107,7 @@ Public Class VoronoiBubble
 
         Return True
     End Function
-    Public Function ReadFrom3dvDile(ByVal iReader As IO.BinaryReader) As Boolean
+    Public Function ReadFrom3dvFile(ByVal iReader As IO.BinaryReader) As Boolean
         Try
             Dim nCount As Integer = iReader.ReadInt32
             m_Site = New On3dPoint(iReader.ReadDouble, iReader.ReadDouble, iReader.ReadDouble)
@@ -174,17 +173,17 @@ Public Class VoronoiBubble
         Dim bBox As OnBoundingBox = Me.BoundingBox
         Dim BBoxCorners As New On3dPointArray
         bBox.GetCorners(BBoxCorners)
-        Dim BubbleFinished As Boolean = False
+        Dim IsReachable As Boolean = False
         ' The points closer to iOther than to the site form a half-space. If every box corner is
         ' strictly closer to the site, the whole box lies on the site's side, so no facet can be
         ' cut.
         For i As Integer = 0 To BBoxCorners.Count - 1
             If BBoxCorners(i).DistanceTo(iOther) <= BBoxCorners(i).DistanceTo(m_Site) Then
-                BubbleFinished = True
+                IsReachable = True
                 Exit For
             End If
         Next
-        If BubbleFinished = False Then Return False
+        If IsReachable = False Then Return False
 
         Dim nPlane As OnPlane = ConstructCuttingPlane(iOther)
         Dim nSegments As New SimpleArray(Of OnLine)

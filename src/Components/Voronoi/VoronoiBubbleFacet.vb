@@ -2,7 +2,6 @@ Imports PointConstruct.RhLib.Collections
 Imports System.IO
 Imports RMA.OpenNURBS
 Imports RMA.Rhino.RhUtil
-Imports PointConstruct.GeneralSolver
 
 Namespace Components.Voronoi
 
@@ -107,17 +106,17 @@ Public Class VoronoiBubbleFacet
     ''' </summary>
     Public Function PlaneFacetIntersectionType(ByVal plane As OnPlane) As PlaneIntersection
 
-        Dim _distance As Double
+        Dim distance As Double
         Dim Output As PlaneIntersection = PlaneIntersection.Undetermined
 
-        Dim _zero As Double = 0.00001
+        Dim tolerance As Double = 0.00001
 
         Dim i As Integer
 
         For i = 0 To Me.Count - 1
-            _distance = plane.DistanceTo(Me(i))
-            If Math.Abs(_distance) > _zero Then
-                If _distance > 0 Then
+            distance = plane.DistanceTo(Me(i))
+            If Math.Abs(distance) > tolerance Then
+                If distance > 0 Then
                     If Output = PlaneIntersection.Below Then
                         Return PlaneIntersection.Intersect
                     Else
@@ -211,9 +210,9 @@ Public Class VoronoiBubbleFacet
 
         If initial = -1 Then Return Nothing
 
-        ' start on a kept vertex and toggle at each crossing; old vertices passed while m is False
-        ' lie on the negative side and are removed
-        Dim m As Boolean = True
+        ' start on a kept vertex and toggle at each crossing; old vertices passed while keeping is
+        ' False lie on the negative side and are removed
+        Dim keeping As Boolean = True
 
         Dim j As Integer = initial
 
@@ -223,10 +222,10 @@ Public Class VoronoiBubbleFacet
 
             If Me(j).IsNew Then
                 Me(j).IsNew = False
-                m = Not m
+                keeping = Not keeping
 
             Else
-                If m = False Then
+                If keeping = False Then
                     Me(j) = Nothing
                 End If
             End If
@@ -245,7 +244,7 @@ Public Class VoronoiBubbleFacet
     Public Function Mesh(ByVal site As IOn3dPoint) As OnMesh
         Dim output As New OnMesh(Me.Count - 2, Me.Count, True, False)
 
-        Dim i, j, c As Integer
+        Dim i As Integer
 
         output.m_F.SetCount(output.m_F.Capacity)
         output.m_V.SetCount(output.m_V.Capacity)
@@ -254,9 +253,8 @@ Public Class VoronoiBubbleFacet
             output.SetVertex(i, Me(i))
         Next
 
-        c = 0
         For i = 0 To Me.Count - 3
-            output.SetTriangle(i, c, i + 1, i + 2)
+            output.SetTriangle(i, 0, i + 1, i + 2)
         Next
 
         output.ComputeFaceNormals()
@@ -282,10 +280,8 @@ Public Class VoronoiBubbleFacet
 
         Dim p As New OnPolyline
 
-        Dim i As VoronoiCell.VoronoiNetworkVertex
-
-        For Each i In Me
-            p.Append(New On3dPoint(i))
+        For Each vertex As VoronoiCell.VoronoiNetworkVertex In Me
+            p.Append(New On3dPoint(vertex))
         Next
 
         p.Append(New On3dPoint(Me.FirstItem))
@@ -301,7 +297,7 @@ Public Class VoronoiBubbleFacet
         Dim c(0) As OnCurve
         c(0) = p
 
-        Dim s As Boolean = RhinoMakePlanarBreps(c, output)
+        RhinoMakePlanarBreps(c, output)
         If output Is Nothing Then Return Nothing
 
         ' only the first planar brep is returned

@@ -160,8 +160,7 @@ Public Class VoronoiBubbleServer
         If Not SubtractionVertexServer Is Nothing Then SubtractionVertexServer.ApplyNoise(VertexServer.NoiseAlgorithm.Add)
     End Sub
     Protected Overrides Function ProcessInstance() As Process
-        Dim nprocess As New VoronoiBubbleProcess(Me)
-        Return nprocess
+        Return New VoronoiBubbleProcess(Me)
     End Function
     Protected Overrides Sub Recover()
         ' Undoes the noise that Prepare added, on the same servers, so they must stay paired.

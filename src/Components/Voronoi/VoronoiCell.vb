@@ -1,4 +1,3 @@
-Imports Rhino
 Imports PointConstruct.Components.Guides
 Imports System.Windows.Forms.Application
 Imports PointConstruct.RhLib.Caching
@@ -332,8 +331,8 @@ Namespace Components.Voronoi
 				Return Nothing
 			End If
 			Dim rc As New OnPolyline(CastOnPolyline)
-			Dim towlerance As Double = 0.000001
-			rc.Clean(towlerance)
+			Dim tolerance As Double = 0.000001
+			rc.Clean(tolerance)
 			Return rc
 		End Function
 		'Input-None
@@ -377,41 +376,41 @@ Namespace Components.Voronoi
 		End Property
 
 
-		Private vocels_Aux_CastOnPolyline As OnPolyline
+		Private cache_CastOnPolyline As OnPolyline
 		ReadOnly Property CastOnPolyline() As OnPolyline
 			Get
 				' Built once and returned on later calls, until DestroyCaches.
-				If (Not (vocels_Aux_CastOnPolyline Is Nothing)) Then
-					Return vocels_Aux_CastOnPolyline
+				If (Not (cache_CastOnPolyline Is Nothing)) Then
+					Return cache_CastOnPolyline
 				End If
 
-				vocels_Aux_CastOnPolyline = New OnPolyline()
+				cache_CastOnPolyline = New OnPolyline()
 				Dim i As Integer
 				For i = 0 To MyBase.Count - 1
-					vocels_Aux_CastOnPolyline.Append(New On3dPoint(Me(i)))
+					cache_CastOnPolyline.Append(New On3dPoint(Me(i)))
 				Next i
 
 				' close it off.
-				vocels_Aux_CastOnPolyline.Append(New On3dPoint(FirstItem))
-				Return vocels_Aux_CastOnPolyline
+				cache_CastOnPolyline.Append(New On3dPoint(FirstItem))
+				Return cache_CastOnPolyline
 			End Get
 		End Property
 
 		'Arraylist of onlineObjects
-		Private Vocell_Aux_LineSegments As System.Collections.ArrayList
+		Private cache_LineSegments As System.Collections.ArrayList
 		ReadOnly Property CastOnLineSegments() As ArrayList
 			Get
-				If (Not (Vocell_Aux_LineSegments Is Nothing)) Then
-					Return Vocell_Aux_LineSegments
+				If (Not (cache_LineSegments Is Nothing)) Then
+					Return cache_LineSegments
 				End If
-				Vocell_Aux_LineSegments = New ArrayList
+				cache_LineSegments = New ArrayList
 				Dim i As Integer
 				For i = 0 To MyBase.Count - 2
-					Vocell_Aux_LineSegments.Add(New OnLine(Me(i), Me(i + 1)))
+					cache_LineSegments.Add(New OnLine(Me(i), Me(i + 1)))
 				Next
 				' close loop
-				Vocell_Aux_LineSegments.Add(New OnLine(LastItem, FirstItem))
-				Return Vocell_Aux_LineSegments
+				cache_LineSegments.Add(New OnLine(LastItem, FirstItem))
+				Return cache_LineSegments
 			End Get
 		End Property
 
@@ -617,8 +616,8 @@ Namespace Components.Voronoi
 		Public Sub DestroyCaches() Implements ICacheObjectImplementation.DestroyCaches
 			' The outline, its segments and the simplified boundary are cleared here. The Static
 			' values in the other properties are left as they are.
-			vocels_Aux_CastOnPolyline = Nothing
-			Vocell_Aux_LineSegments = Nothing
+			cache_CastOnPolyline = Nothing
+			cache_LineSegments = Nothing
 			cache_SimpleBoundary.DestroyCache()
 		End Sub
 	End Class

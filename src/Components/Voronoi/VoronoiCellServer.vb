@@ -5,7 +5,6 @@ Imports RMA.Rhino
 Imports RMA.Rhino.RhUtil
 Imports PointConstruct.RhLib.Collections
 Imports PointConstruct.RhLib.Caching
-Imports PointConstruct.RhLib.Convert
 Imports PointConstruct.Components.Delaunay
 Imports PointConstruct.Components.Voronoi.Painters
 
@@ -164,8 +163,7 @@ Public Class VoronoiCellServer
 
         Dim out As AbstractVoronoiPainter = result
 
-        Dim SettingsResult As Boolean = out.PromptForSettings(Me)
-        If Not SettingsResult Then Return False
+        If Not out.PromptForSettings(Me) Then Return False
 
         Painter = out
         Painter.Paint(Me, Nothing)
