@@ -535,13 +535,12 @@ Public Class FaceServer
         VertexServer.ApplyNoise(PointConstruct.Components.VertexServer.NoiseAlgorithm.Add)
     End Sub
     Protected Overrides Function ProcessInstance() As IPointConstructAlgorithm.AbstractPointConstructAlgorithm(Of Face).Process
-        Dim process = New DelaunayAlgorithm(Me)
-        Return process
+        Return New DelaunayProcess(Me)
     End Function
     Protected Overrides Sub Recover()
         ' A triangulation stopped half way leaves its four corners last. They go, with its faces.
         If VertexServer.LastItem.Tag = Vertex.VertexType.SuperTriangle Then
-            Call New DelaunayAlgorithm(Me).RemoveSuperTriangleVertices()
+            Call New DelaunayProcess(Me).RemoveSuperTriangleVertices()
             Clear()
         End If
         VertexServer.ApplyNoise(PointConstruct.Components.VertexServer.NoiseAlgorithm.Remove)
@@ -551,7 +550,7 @@ Public Class FaceServer
     ''' Inserts the points one at a time in U,V. m_fDynamic holds faces still open to change, and
     ''' m_fStatic holds the finished ones.
     ''' </summary>
-    Protected NotInheritable Class DelaunayAlgorithm
+    Protected NotInheritable Class DelaunayProcess
         Inherits IPointConstructAlgorithm.AbstractPointConstructAlgorithm(Of Face).Process
         Private m_fStatic As FaceServer
         Private m_fDynamic As FaceServer
@@ -648,7 +647,6 @@ Public Class FaceServer
             Me.m_fStatic.Capacity = 2 * Me.VertexServer.Count
             Dim working_edges As New EdgeServer
             Dim max_valid_vert_index As Integer
-            Dim allocation_tally = -1
 
             ' Count - 5 stops before the four corner vertices, so only the original points are
             ' inserted.
@@ -691,7 +689,6 @@ Public Class FaceServer
                     Dim lowest = Me.VertexServer(i).U
                     For j = 0 To m_fDynamic.Count - 1
                         If Not m_fDynamic(j).IsBeyondCC(lowest) Then Continue For
-                        allocation_tally += 1
                         Me.m_fStatic.Add(m_fDynamic(j))
                         m_fDynamic(j) = Nothing
                     Next
@@ -700,7 +697,6 @@ Public Class FaceServer
             Next i
 
             For f = 0 To m_fDynamic.Count - 1
-                allocation_tally += 1
                 Me.m_fStatic.Add(m_fDynamic(f))
             Next
             ' The corners are removed first, so max_valid_vert_index is the last original vertex.

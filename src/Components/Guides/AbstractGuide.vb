@@ -179,8 +179,7 @@ Namespace Components.Guides
             DrawPlanarGuide(m_Plane, iPipeline)
         End Sub
         Public Overrides Function Boundingbox() As OnBox
-            Dim bx As OnBox = New OnBox(m_Plane.origin, 100, 100, 100)
-            Return bx
+            Return New OnBox(m_Plane.origin, 100, 100, 100)
         End Function
         ''' <summary>
         ''' The grid draws 10 lines at spacing 10 on the given plane, with depth testing on.
@@ -337,8 +336,7 @@ Namespace Components.Guides
             iPipeline.DrawBrep(m_Sphere.RevSurfaceForm.BrepForm, New OnColor(0, 0, 0), 4)
         End Sub
         Public Overrides Function Boundingbox() As OnBox
-            Dim bx As New OnBox(m_Sphere.BoundingBox)
-            Return bx
+            Return New OnBox(m_Sphere.BoundingBox)
         End Function
 
     End Class

@@ -72,10 +72,8 @@ Public MustInherit Class AbstractCuller
     Dim num_culled As Integer
     Dim total_culled As Integer = 0
 
-    Dim iteration_number As Integer = -1
     Do
       If Not PreProcessIteration() Then Exit Do
-      iteration_number += 1
       num_culled = 0
 
       For Each this_face As Face In m_FaceServer
@@ -236,16 +234,16 @@ Public MustInherit Class NakedEdgeDependantCuller
       Case ProcessTopologyFilter.Naked
         Return iFace.ContainsEdge(iEdges) >= 0
       Case ProcessTopologyFilter.Longest_Exposed
-        Dim other_edges As Boolean() = iFace.SharedEdges(iEdges)
-        Dim total_exposure As Boolean = other_edges(0) Or other_edges(1) Or other_edges(2)
+        Dim exposed_edges As Boolean() = iFace.SharedEdges(iEdges)
+        Dim total_exposure As Boolean = exposed_edges(0) Or exposed_edges(1) Or exposed_edges(2)
         If Not total_exposure Then Return False
-        Return other_edges(iFace.Props.LongestEdgeIndex)
+        Return exposed_edges(iFace.Props.LongestEdgeIndex)
       Case ProcessTopologyFilter.Multiple_Exposed
-        Dim other_edges As Boolean() = iFace.SharedEdges(iEdges)
+        Dim exposed_edges As Boolean() = iFace.SharedEdges(iEdges)
 
-        If Not ((other_edges(0) And other_edges(1)) Or _
-                (other_edges(1) And other_edges(2)) Or _
-                (other_edges(0) And other_edges(2))) Then Return False
+        If Not ((exposed_edges(0) And exposed_edges(1)) Or _
+                (exposed_edges(1) And exposed_edges(2)) Or _
+                (exposed_edges(0) And exposed_edges(2))) Then Return False
         Return True
     End Select
 
@@ -323,15 +321,15 @@ Public Class EdgeCuller
   End Function
 
   Public Overrides Function PromptForSettings() As Boolean
-    Dim over_all_ok As New MRhinoGetOption
-    over_all_ok.AcceptNothing(True)
+    Dim get_topology As New MRhinoGetOption
+    get_topology.AcceptNothing(True)
     Dim current_filter_name As String
 
     ' The options are shown again after each change, until Enter (keep settings, True) or cancel
     ' (False).
     Do
-      over_all_ok.SetCommandPrompt("Topology culler options")
-      over_all_ok.ClearCommandOptions()
+      get_topology.SetCommandPrompt("Topology culler options")
+      get_topology.ClearCommandOptions()
 
       ' Display names differ from the enum: Topless is Longest_Exposed and Exposed is
       ' Multiple_Exposed.
@@ -346,12 +344,12 @@ Public Class EdgeCuller
         Case ProcessTopologyFilter.Multiple_Exposed
           current_filter_name = "Exposed"
       End Select
-      over_all_ok.AddCommandOption(New MRhinoCommandOptionName("Filter"), New MRhinoCommandOptionValue(current_filter_name))
-      over_all_ok.AddCommandOptionToggle(New MRhinoCommandOptionName("Iterative"), New MRhinoCommandOptionValue("No"), New MRhinoCommandOptionValue("Yes"), m_Iterative)
+      get_topology.AddCommandOption(New MRhinoCommandOptionName("Filter"), New MRhinoCommandOptionValue(current_filter_name))
+      get_topology.AddCommandOptionToggle(New MRhinoCommandOptionName("Iterative"), New MRhinoCommandOptionValue("No"), New MRhinoCommandOptionValue("Yes"), m_Iterative)
 
-      Select Case over_all_ok.GetOption
+      Select Case get_topology.GetOption
         Case IRhinoGet.result.option
-          Select Case over_all_ok.Option.m_english_option_name
+          Select Case get_topology.Option.m_english_option_name
             Case "Filter"
               ' Each press moves to the next filter: None, Naked, Topless, Exposed, then back to
               ' None.

@@ -49,15 +49,15 @@ Namespace Components.Delaunay.Cullers
         ''' decisions.
         ''' </summary>
         Public Overrides Function CastCopy() As AbstractCuller
-            Dim hToe As New RatioCuller
-            hToe.m_FaceServer = m_FaceServer
-            hToe.m_Colour.SetRGB(m_Colour.Red, m_Colour.Green, m_Colour.Blue)
-            hToe.m_Iterative = m_Iterative
-            hToe.m_NakedEdges = m_NakedEdges
-            hToe.m_NewNakedEdges = m_NewNakedEdges
-            hToe.m_RatioThreshold = m_RatioThreshold
-            hToe.m_Filter = m_Filter
-            Return hToe
+            Dim out As New RatioCuller
+            out.m_FaceServer = m_FaceServer
+            out.m_Colour.SetRGB(m_Colour.Red, m_Colour.Green, m_Colour.Blue)
+            out.m_Iterative = m_Iterative
+            out.m_NakedEdges = m_NakedEdges
+            out.m_NewNakedEdges = m_NewNakedEdges
+            out.m_RatioThreshold = m_RatioThreshold
+            out.m_Filter = m_Filter
+            Return out
         End Function
         Public Overrides Function FrontEnd() As System.Windows.Forms.Control
             Return Nothing

@@ -35,8 +35,6 @@ Public MustInherit Class AbstractDelaunayPainter
     ''' at least as many entries as m_C.
     ''' </summary>
     Protected Sub ShadeMesh(ByVal iMesh As RMA.OpenNURBS.OnMesh)
-        Dim dir As New RMA.OpenNURBS.On3dVector(1.0, 1.0, 1.0)
-        dir.Unitize()
         For i = 0 To iMesh.m_C.Count() - 1
             RhLib.Math.Util.FalloffShadeColor(iMesh.m_C(i), iMesh.m_N(i), 0.8)
         Next

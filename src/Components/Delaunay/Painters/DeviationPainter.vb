@@ -19,13 +19,9 @@ Namespace Components.Delaunay.Painters
 #Region " Properties "
 
         Public Overrides Function PromptForSettings(ByVal construct As IPointConstructAlgorithm) As Boolean
-            Dim nConstruct As FaceServer = construct
-
             ' The prompt takes a percentage; m_Threshold keeps it as a fraction of the largest deviation.
             Dim percentage As Double = 100 * m_Threshold
-            Dim nValue As Boolean = RhUtil.RhinoGetNumber("Threshold value in deviation percentage", True, False, percentage, 0.1, 99.9)
-
-            If nValue = False Then
+            If RhUtil.RhinoGetNumber("Threshold value in deviation percentage", True, False, percentage, 0.1, 99.9) = IRhinoCommand.result.success Then
                 m_Threshold = percentage / 100
                 Return True
             Else

@@ -44,31 +44,31 @@ Namespace Components.Delaunay.Painters
 
             g.FillRectangle(Brushes.White, New Rectangle(0, 0, m_Resolution, m_Resolution))
 
-            Dim v As Boolean = True
+            Dim black As Boolean = True
             Dim u As Single
-            Dim v_ As Single
+            Dim v As Single
             Dim str As String
             Dim strSize As SizeF
             ' The half-cell margin stops rounding in the Single step from adding an eleventh
             ' column; at 800 px, u runs 0, 80, ..., 720.
             For u = 0.0F To bmp.Width - 0.5F * size Step size
-                For v_ = 0.0F To bmp.Height - 0.5F * size Step size
+                For v = 0.0F To bmp.Height - 0.5F * size Step size
                     ' Labels read "column,row" with rows counted from the bottom, so the top-left
                     ' cell shows "0,9".
-                    str = String.Format("{0:0},{1:0}", u / size, (9 - (v_ / size)))
+                    str = String.Format("{0:0},{1:0}", u / size, (9 - (v / size)))
                     strSize = g.MeasureString(str, font)
-                    If v = True Then
-                        g.FillRectangle(Brushes.Black, u, v_, size, size)
-                        g.DrawString(str, font, Brushes.White, u + size / 2.0F - strSize.Width / 2.0F, v_ + size / 2.0F - strSize.Height / 2.0F)
+                    If black = True Then
+                        g.FillRectangle(Brushes.Black, u, v, size, size)
+                        g.DrawString(str, font, Brushes.White, u + size / 2.0F - strSize.Width / 2.0F, v + size / 2.0F - strSize.Height / 2.0F)
                     Else
-                        g.DrawString(str, font, Brushes.Black, u + size / 2.0F - strSize.Width / 2.0F, v_ + size / 2.0F - strSize.Height / 2.0F)
+                        g.DrawString(str, font, Brushes.Black, u + size / 2.0F - strSize.Width / 2.0F, v + size / 2.0F - strSize.Height / 2.0F)
                     End If
 
-                    v = Not v
+                    black = Not black
                 Next
-                ' Ten rows is an even count, so v is back at its start here; this extra flip makes
-                ' each column begin with the opposite colour.
-                v = Not v
+                ' Ten rows is an even count, so black is back at its start here; this extra flip
+                ' makes each column begin with the opposite colour.
+                black = Not black
             Next
             font.Dispose() : g.Dispose()
             Return bmp

@@ -6,15 +6,15 @@ Public Class XYZPainter
         IPainter.Util.CreateFalseColorArray(mesh)
         Dim box = mesh.BoundingBox()
         For i As Integer = 0 To mesh.m_V.Count() - 1
-            Dim h As Double = mesh.m_V(i).x
-            Dim s As Double = mesh.m_V(i).y
-            Dim l As Double = mesh.m_V(i).z
+            Dim x As Double = mesh.m_V(i).x
+            Dim y As Double = mesh.m_V(i).y
+            Dim z As Double = mesh.m_V(i).z
 
             ' Each coordinate becomes its fraction of the mesh bounding box. With x from 0 to 10,
             ' x = 2.5 gives red 0.25. A flat axis gives 0.
-            Dim r = IPainter.Util.Fraction(h, box.m_min.x, box.m_max.x)
-            Dim g = IPainter.Util.Fraction(s, box.m_min.y, box.m_max.y)
-            Dim b = IPainter.Util.Fraction(l, box.m_min.z, box.m_max.z)
+            Dim r = IPainter.Util.Fraction(x, box.m_min.x, box.m_max.x)
+            Dim g = IPainter.Util.Fraction(y, box.m_min.y, box.m_max.y)
+            Dim b = IPainter.Util.Fraction(z, box.m_min.z, box.m_max.z)
 
             Dim xColor As New RMA.OpenNURBS.OnColor()
             xColor.SetFractionalRGB(r, g, b)
