@@ -32,7 +32,7 @@ Namespace Components
             Protected cache_MeshManifestation As CacheObject(Of OnMesh) = _
               New CacheObject(Of OnMesh)(AddressOf ComputeMeshManifestation)
             Protected cache_MeshManifestationObject As CacheObject(Of MRhinoMeshObject) = _
-              New CacheObject(Of MRhinoMeshObject)(AddressOf ConstructMeshManifestionObject)
+              New CacheObject(Of MRhinoMeshObject)(AddressOf ConstructMeshManifestationObject)
             Private m_VertexServer As VertexServer
             Private m_Painter As IConstructPainter
             Public MustOverride ReadOnly Property Description() As String Implements INamed.Description
@@ -67,7 +67,7 @@ Namespace Components
                     Return CType(cache_MeshManifestationObject, MRhinoMeshObject)
                 End Get
             End Property
-            Protected Overridable Function ConstructMeshManifestionObject() As MRhinoMeshObject
+            Protected Overridable Function ConstructMeshManifestationObject() As MRhinoMeshObject
                 Dim iMeshManifestation As OnMesh = MeshManifestation
                 ' No mesh gives no object, so MeshManifestationObject may be Nothing.
                 If (iMeshManifestation Is Nothing) Then Return Nothing
@@ -111,12 +111,12 @@ Namespace Components
             ''' Returns how many objects were added, 0 or 1.
             ''' </summary>
             Public Overridable Function AddGeometryToRhino() As Integer Implements IPointConstructAlgorithm.AddGeometryToRhino
-                Dim iMeshObject As OnMesh = MeshManifestation
-                If (iMeshObject Is Nothing) Then Return 0 'nothing to add
+                Dim iMesh As OnMesh = MeshManifestation
+                If (iMesh Is Nothing) Then Return 0 'nothing to add
                 ' The time suffix tells runs apart by name. Even two runs with the same name get
                 ' separate groups.
                 Dim iAtt As RMA.Rhino.MRhinoObjectAttributes = DefaultAttributes(String.Format("{0} [{1}]", Name, DateTime.Now.ToLongTimeString))
-                RhinoApp.ActiveDoc.AddMeshObject(iMeshObject, iAtt)
+                RhinoApp.ActiveDoc.AddMeshObject(iMesh, iAtt)
                 Return 1
             End Function
             Public Overridable Sub RenderInRhinoView(ByVal dp As RMA.Rhino.MRhinoDisplayPipeline, ByVal att As RMA.Rhino.MDisplayPipelineAttributes) Implements IPointConstructAlgorithm.RenderInRhinoView
@@ -182,7 +182,7 @@ Namespace Components
                     End While
                     'clean up in case we are on the UI thread or in "step-by-step" mode
                     VertexServer.ApplyNoise(VertexServer.NoiseAlgorithm.Remove)
-                    RhinoApp.Wait(Convert.ToUInt32(5)) 'avoid interted updates of the progress message
+                    RhinoApp.Wait(5UI) 'avoid interted updates of the progress message
                     Recover()
                     t.Abort()
                     ' False after a cancel, because IsCompleted only turns True when
@@ -193,7 +193,7 @@ Namespace Components
                     Process.Process()
                     VertexServer.ApplyNoise(VertexServer.NoiseAlgorithm.Remove)
                     'clean up in case we are on the UI thread or in "step-by-step" mode
-                    RhinoApp.Wait(Convert.ToUInt32(5)) 'avoid interted updates of the progress message
+                    RhinoApp.Wait(5UI) 'avoid interted updates of the progress message
                     Recover()
                     ' The synchronous path always reports success.
                     Return True

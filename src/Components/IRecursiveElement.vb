@@ -2,7 +2,6 @@ Imports RMA.OpenNURBS
 Imports System.Windows.Forms
 Imports RMA.Rhino
 Imports System.Math
-Imports LibPointSort = PointConstruct.RhLib.Math
 Imports PointConstruct.RhLib.Math
 Imports PointConstruct.RhLib.Collections
 

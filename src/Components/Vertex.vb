@@ -156,7 +156,7 @@ Namespace Components
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function IsTag(ByVal iTag As VertexType) As Boolean
-            Return Convert.ToBoolean((Me.Tag And iTag) = iTag)
+            Return (Me.Tag And iTag) = iTag
         End Function
 
         ''' <summary>

@@ -207,7 +207,8 @@ Public Class VertexServer : Inherits RhLib.Collections.SmartArray(Of Vertex) : I
 		Dim getter As New Rhino.MRhinoGetObject()
 		While (True)
 			getter.SetCommandPrompt(prompt)
-			getter.SetGeometryFilter(39)
+			getter.SetGeometryFilter(Rhino.IRhinoGetObject.GEOMETRY_TYPE_FILTER.point_object Or Rhino.IRhinoGetObject.GEOMETRY_TYPE_FILTER.pointset_object _
+				Or Rhino.IRhinoGetObject.GEOMETRY_TYPE_FILTER.curve_object Or Rhino.IRhinoGetObject.GEOMETRY_TYPE_FILTER.mesh_object)
 			getter.EnablePressEnterWhenDonePrompt(True)
 			getter.EnableTransparentCommands(True)
 			getter.EnablePreSelect(True)
@@ -585,14 +586,14 @@ TAGGED:
         Dim tLine, tSubs() As String
         Do : tLine = tReader.ReadLine
             If tLine Is Nothing Then Exit Do
-            tSubs = tLine.Split(CType(";", Char))
+            tSubs = tLine.Split(";"c)
             ' Lines with fewer than three fields are skipped, and extra fields are ignored.
             If (tSubs IsNot Nothing) AndAlso (tSubs.Length >= 3) Then
                 ' Val reads a leading number with a period as decimal separator and gives 0 when
                 ' none is found. Loaded vertices get no UVW point.
                 Call Me.Add(New Vertex(New On3dPoint(Val(tSubs(0)), Val(tSubs(1)), Val(tSubs(2))), Nothing, -1))
             End If
-        Loop While 1
+        Loop
         Call tReader.Close()
         Call DestroyCaches()
         Return True

@@ -84,8 +84,7 @@ Partial Public Class CullerBrowser
         g.Clear(Color.White)
         g.DrawLine(New Pen(Color.YellowGreen, 5), 0.0F, 0.5F * bm.Height, CSng(bm.Width), 0.5F * bm.Height)
         g.DrawString(iText, Font, New SolidBrush(ForeColor), 0.5F * (bm.Width - drawsize.Width), 0.5F * (bm.Height - drawsize.Height))
-        Dim myNewCursor As New Cursor(bm.GetHicon())
-        Return myNewCursor
+        Return New Cursor(bm.GetHicon())
 
     End Function
 

@@ -296,7 +296,6 @@ Namespace GUI
 
             Public Overrides Sub OnMouseMove(ByVal vp As MRhinoViewport, ByVal nFlags As UInt32, ByVal point As RMA.OpenNURBS.IOn3dPoint, ByVal view_wnd_point As System.Drawing.Point)
                 _Result_Point = New On3dPoint(point)
-                Dim radiusPlane As OnPlane = OnPlaneThroughPoints(MyBase.BasePoint(), _Result_Point)
                 If Double.IsNaN(iRadius) Then
                     _Result_Sphere = New OnSphere(iOrigin, iOrigin.DistanceTo(_Result_Point))
                 Else

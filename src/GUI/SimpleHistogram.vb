@@ -26,7 +26,7 @@ Namespace GUI
         ''' AddValue and BarCount destroy this cache because they change bin contents. Colour and
         ''' domain changes only repaint.
         ''' </summary>
-        Protected cache_Histogram As New PointConstruct.RhLib.Caching.CacheObject(Of HistogramList)(New PointConstruct.RhLib.Caching.CacheObject(Of HistogramList).ComputeCache(AddressOf ComputeHistogram))
+        Protected cache_Histogram As New PointConstruct.RhLib.Caching.CacheObject(Of HistogramList)(AddressOf ComputeHistogram)
         Public Sub AddValue(ByVal val As Double)
             m_Values.Add(val)
             cache_Histogram.DestroyCache()
@@ -85,13 +85,13 @@ Namespace GUI
         ''' </summary>
         Protected Class HistogramList
             Public MaxHeight As Integer = 0
-            Public L As Integer()
+            Public Counts As Integer()
             Protected m_min As Double
             Protected m_max As Double
             Public Sub New(ByVal BarCount As Integer, ByVal min As Double, ByVal max As Double)
                 m_min = min
                 m_max = max
-                L = New Integer(BarCount - 1) {}
+                Counts = New Integer(BarCount - 1) {}
             End Sub
             Public Sub AddValue(ByVal val As Double)
                 Dim ind As Integer = 0
@@ -100,11 +100,11 @@ Namespace GUI
                 If m_max > m_min Then
                     ' Example: min 0, max 10, 10 bars. A value of 7.5 gives floor(7.5)=7. The
                     ' value 10 gives 10, one past the last bin, so it must be clipped.
-                    ind = Convert.ToInt32(Math.Floor((val - m_min) / (m_max - m_min) * L.Length))
+                    ind = Convert.ToInt32(Math.Floor((val - m_min) / (m_max - m_min) * Counts.Length))
                 End If
-                RhLib.Math.Util.Clip(ind, 0, L.GetUpperBound(0))
-                L(ind) += 1
-                MaxHeight = Math.Max(MaxHeight, L(ind))
+                RhLib.Math.Util.Clip(ind, 0, Counts.GetUpperBound(0))
+                Counts(ind) += 1
+                MaxHeight = Math.Max(MaxHeight, Counts(ind))
             End Sub
         End Class
 #End Region
@@ -137,15 +137,15 @@ Namespace GUI
             End If
 
             ' Pixels per count. Example: Height 34 and tallest bin 4 gives 8.5 pixels per count.
-            Dim MaxHeight_Percent As Double = CDbl(Height) / CDbl(cache_Histogram.Cache.MaxHeight)
+            Dim PixelsPerCount As Double = CDbl(Height) / CDbl(cache_Histogram.Cache.MaxHeight)
             Dim BarWidth As Double = CDbl(Width) / CDbl(BarCount)
 
             Dim barBrush As New SolidBrush(BarColour)
-            For i As Integer = 0 To cache_Histogram.Cache.L.GetUpperBound(0)
-                Dim rec As New Rectangle(Convert.ToInt32(i * BarWidth), Convert.ToInt32(Height - cache_Histogram.Cache.L(i) * MaxHeight_Percent), Convert.ToInt32(BarWidth), Convert.ToInt32(cache_Histogram.Cache.L(i) * MaxHeight_Percent))
+            For i As Integer = 0 To cache_Histogram.Cache.Counts.GetUpperBound(0)
+                Dim rec As New Rectangle(Convert.ToInt32(i * BarWidth), Convert.ToInt32(Height - cache_Histogram.Cache.Counts(i) * PixelsPerCount), Convert.ToInt32(BarWidth), Convert.ToInt32(cache_Histogram.Cache.Counts(i) * PixelsPerCount))
                 e.Graphics.FillRectangle(barBrush, rec)
                 ' Each bar's count is drawn at its left edge, 5 pixels from the top.
-                e.Graphics.DrawString(Convert.ToString(cache_Histogram.Cache.L(i)), Font, Brushes.Black, Convert.ToSingle(i * BarWidth), 5)
+                e.Graphics.DrawString(Convert.ToString(cache_Histogram.Cache.Counts(i)), Font, Brushes.Black, Convert.ToSingle(i * BarWidth), 5)
             Next
             barBrush.Dispose()
         End Sub

@@ -33,8 +33,8 @@ Public Class CurveFromCPCommand
                 gp.SetCommandPrompt("Pick the first point of the control-polygon")
             Else
                 gp.SetCommandPrompt("Pick the next point of the control-polygon")
-                gp.SetBasePoint(DirectCast(lastPoint, RMA.OpenNURBS.IOn3dPoint))
-                gp.DrawLineFromPoint(DirectCast(lastPoint, RMA.OpenNURBS.IOn3dPoint), True)
+                gp.SetBasePoint(lastPoint)
+                gp.DrawLineFromPoint(lastPoint, True)
             End If
 
             iReturn = gp.GetPoint

@@ -26,11 +26,11 @@ Select Case d.ShowDialog
         Dim ok As Boolean
         ' The constructor reports through ok whether the file was read. If it was not, the user is
         ' told and the command fails.
-        Dim ServeBub As New VoronoiBubbleServer(d.FileName, ok)
+        Dim bubbleServer As New VoronoiBubbleServer(d.FileName, ok)
         If ok Then
-            'decide which tetrahedra to put into
+            'decide which bubbles to put into
             Dim min As Integer = 1
-            Dim count As Integer = ServeBub.Count
+            Dim count As Integer = bubbleServer.Count
             Dim freq As Integer = 1
 
             Dim go As New RMA.Rhino.MRhinoGetOption
@@ -50,21 +50,21 @@ Select Case d.ShowDialog
                         ' back. min and count are 1-based and inclusive.
                         Case "Every_Nth"
                             freq = 2
-                            If RMA.Rhino.RhUtil.RhinoGetInteger("Insertion frequency", True, freq, 1, count) Then Return RMA.Rhino.IRhinoCommand.result.cancel
+                            If RMA.Rhino.RhUtil.RhinoGetInteger("Insertion frequency", True, freq, 1, count) <> RMA.Rhino.IRhinoCommand.result.success Then Return RMA.Rhino.IRhinoCommand.result.cancel
                         Case "First_N"
-                            If RMA.Rhino.RhUtil.RhinoGetInteger("Number of bubbles to import", True, count, 1, count) Then Return RMA.Rhino.IRhinoCommand.result.cancel
+                            If RMA.Rhino.RhUtil.RhinoGetInteger("Number of bubbles to import", True, count, 1, count) <> RMA.Rhino.IRhinoCommand.result.success Then Return RMA.Rhino.IRhinoCommand.result.cancel
                         Case "SubSet"
-                            If RMA.Rhino.RhUtil.RhinoGetInteger("Index of first bubble to import", True, min, 1, count) Then Return RMA.Rhino.IRhinoCommand.result.cancel
+                            If RMA.Rhino.RhUtil.RhinoGetInteger("Index of first bubble to import", True, min, 1, count) <> RMA.Rhino.IRhinoCommand.result.success Then Return RMA.Rhino.IRhinoCommand.result.cancel
                             ' The last index cannot be below the first, so the range is never
                             ' empty.
-                            If RMA.Rhino.RhUtil.RhinoGetInteger("Index of flast bubble to import", True, count, min, count) Then Return RMA.Rhino.IRhinoCommand.result.cancel
+                            If RMA.Rhino.RhUtil.RhinoGetInteger("Index of flast bubble to import", True, count, min, count) <> RMA.Rhino.IRhinoCommand.result.success Then Return RMA.Rhino.IRhinoCommand.result.cancel
                     End Select
                 Case Else
                     Return RMA.Rhino.IRhinoCommand.result.cancel
             End Select
 
 
-            If Not ServeBub.PromptForSolutionGeometry(False) Then Return RMA.Rhino.IRhinoCommand.result.cancel
+            If Not bubbleServer.PromptForSolutionGeometry(False) Then Return RMA.Rhino.IRhinoCommand.result.cancel
 
             'Insert solution into current Rhino document
             Dim attrib As RMA.Rhino.MRhinoObjectAttributes = Components.IPointConstructAlgorithm.AbstractPointConstructAlgorithm(Of Boolean).DefaultAttributes("3DVoronoi solution " & Now.ToLongTimeString)
@@ -74,11 +74,11 @@ Select Case d.ShowDialog
             ' Converts the 1-based range to 0-based indices. For example, min 3, count 7 and freq
             ' 2 visit indices 2, 4 and 6, which are bubbles 3, 5 and 7.
             For n As Integer = min - 1 To count - 1 Step freq
-                Dim tet As VoronoiBubble = ServeBub(n)
-                Select Case ServeBub.Solution
+                Dim bubble As VoronoiBubble = bubbleServer(n)
+                Select Case bubbleServer.Solution
                     Case VoronoiBubbleServer.GeometrySolution.InsertVertices
                     Case VoronoiBubbleServer.GeometrySolution.InsertBoundaries
-                        Dim plins As RhLib.Collections.SimpleArray(Of RMA.OpenNURBS.OnPolyline) = tet.Boundaries
+                        Dim plins As RhLib.Collections.SimpleArray(Of RMA.OpenNURBS.OnPolyline) = bubble.Boundaries
                         ' A bubble without boundaries is skipped; the import carries on with the
                         ' rest.
                         If plins Is Nothing Then Continue For
@@ -88,9 +88,9 @@ Select Case d.ShowDialog
                             Next
                         End If
                     Case VoronoiBubbleServer.GeometrySolution.InsertBRep
-                        RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.AddBrepObject(tet.BRep, attrib)
+                        RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.AddBrepObject(bubble.BRep, attrib)
                     Case VoronoiBubbleServer.GeometrySolution.InsertMesh
-                        RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.AddMeshObject(tet.Mesh, attrib)
+                        RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.AddMeshObject(bubble.Mesh, attrib)
                 End Select
             Next
             RMA.Rhino.RhUtil.RhinoApp.ActiveDoc.EnableUndoRecording(True)

@@ -27,26 +27,26 @@ Namespace Plugin
 
             ' occupancy options
             Dim iThreshold As Integer = 10
-            Dim iHighThreshold As Integer
-            Dim iLimit As Integer
+            Dim iLowerLimit As Integer
+            Dim iUpperLimit As Integer
             Dim iRes As IRhinoCommand.result = RhUtil.RhinoGetInteger("Sample threshold", True, iThreshold,
                                              2)
             Select Case iRes
                 Case IRhinoCommand.result.success
                     ' Defaults are lower = threshold \ 2 and upper = threshold. Example: 10 gives
                     ' 5 and 10, and 7 gives 3 and 7.
-                    iHighThreshold = iThreshold \ 2
-                    iLimit = iThreshold
+                    iLowerLimit = iThreshold \ 2
+                    iUpperLimit = iThreshold
                 Case Else
                     Return IRhinoCommand.result.cancel
             End Select
-            iRes = RhUtil.RhinoGetInteger("Lower occupancy limit", True, iHighThreshold,
+            iRes = RhUtil.RhinoGetInteger("Lower occupancy limit", True, iLowerLimit,
                                    1, iThreshold - 1)
             If iRes <> IRhinoCommand.result.success Then
                 Return IRhinoCommand.result.cancel
             End If
-            iRes = RhUtil.RhinoGetInteger("Upper occupancy limit", True, iLimit,
-                                   iHighThreshold, iThreshold)
+            iRes = RhUtil.RhinoGetInteger("Upper occupancy limit", True, iUpperLimit,
+                                   iLowerLimit, iThreshold)
             If iRes <> IRhinoCommand.result.success Then
                 Return IRhinoCommand.result.cancel
             End If
@@ -68,7 +68,7 @@ Namespace Plugin
                 ' Leaves whose count is outside the inclusive range lower..upper are set to
                 ' Nothing. They are removed after the loop, so indices do not shift while
                 ' iterating.
-                If iLeaves(i).IndexServer.Count < iHighThreshold Or iLeaves(i).IndexServer.Count > iLimit Then
+                If iLeaves(i).IndexServer.Count < iLowerLimit Or iLeaves(i).IndexServer.Count > iUpperLimit Then
                     iLeaves(i) = Nothing
                 End If
             Next

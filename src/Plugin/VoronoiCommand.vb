@@ -1,7 +1,6 @@
 Imports RMA.Rhino
 Imports RMA.Rhino.RhUtil
 Imports RMA.OpenNURBS
-Imports PointConstruct.RhLib.Geometry
 
 Namespace Plugin
 Public Class VoronoiCommand

@@ -11,8 +11,7 @@ Public Class Voronoi_Pronunciation
     ''' Rhino identifies the command by this id, so it must stay the same.
     ''' </summary>
     Public Overrides Function CommandUUID() As System.Guid
-        Dim MyCommand_UUID As New Guid("{50bd347f-5156-4895-8442-8c495f5181fb}")
-        Return MyCommand_UUID
+        Return New Guid("{50bd347f-5156-4895-8442-8c495f5181fb}")
     End Function
 
     Public Overrides Function EnglishCommandName() As String
