@@ -422,10 +422,10 @@ Namespace RhLib.Collections
             ' their order, and the number removed is returned. Example: 5 items with 2 matches
             ' leaves 3 in slots 0 to 2, sets Capacity to 3, and returns 2.
             Dim ContractAt As Integer
-            Dim LastItem As Integer = Me.m_Count
-            If LastItem = 0 Then Return 0
+            Dim OldCount As Integer = Me.m_Count
+            If OldCount = 0 Then Return 0
             ContractAt = 0
-            For FilterAt As Integer = 0 To (LastItem - 1)
+            For FilterAt As Integer = 0 To (OldCount - 1)
                 If iFilter(Me.m_T(FilterAt)) = False Then
                     Me.m_T(ContractAt) = Me.m_T(FilterAt)
                     ContractAt += 1
@@ -435,12 +435,12 @@ Namespace RhLib.Collections
             ' Capacity untouched and returns 0.
             If ContractAt = 0 Then
                 Me.Clear()
-                Return LastItem
-            ElseIf ContractAt < LastItem Then
+                Return OldCount
+            ElseIf ContractAt < OldCount Then
                 ' Trimming Capacity discards the tail, so removed items cannot come back through
                 ' ReclaimLost.
                 Me.Capacity = ContractAt
-                Return LastItem - ContractAt
+                Return OldCount - ContractAt
             End If
             Return 0
         End Function
@@ -521,13 +521,13 @@ Namespace RhLib.Collections
                     If index >= Me.Count Then Return
                     If index <= 0 Then Return
                     ' 1. REMOVE IT
-                    Dim iAt As T = Me.m_T(index)
+                    Dim moved As T = Me.m_T(index)
                     ' Shift items 0 to index - 1 up one slot and put the item at index 0. Example:
                     ' a,b,c,d with index 2 becomes c,a,b,d.
                     For c As Integer = index To 1 Step -1
                         Me.m_T(c) = Me.m_T(c - 1)
                     Next
-                    Me.m_T(0) = iAt
+                    Me.m_T(0) = moved
                 Case ISimpleArray(Of T).SimpleArrayIndexOperation.MoveUp
                     ' MoveUp swaps with the item above. The last item cannot move up.
                     If index >= Me.Count - 1 Then Return
@@ -537,13 +537,13 @@ Namespace RhLib.Collections
                     If index >= Me.Count - 1 Then Return
                     If index < 0 Then Return
                     ' 1. REMOVE IT
-                    Dim iAt As T = Me.m_T(index)
+                    Dim moved As T = Me.m_T(index)
                     ' Shift the items after index down one slot and put the item last. Example:
                     ' a,b,c,d with index 1 becomes a,c,d,b.
                     For c As Integer = index To Me.Count - 2
                         Me.m_T(c) = Me.m_T(c + 1)
                     Next
-                    Me.m_T(Me.Count - 1) = iAt
+                    Me.m_T(Me.Count - 1) = moved
             End Select
         End Sub
 

@@ -113,7 +113,7 @@ Public Class OnColorGradientGrip
  End Sub
  Public Sub New(ByVal nValue As Double, ByVal Color As Drawing.Color)
   ' Alpha is not taken from Color, so A keeps its default of 255.
-  MyBase.new(nValue, Color.R, Color.G, Color.B)
+  MyBase.New(nValue, Color.R, Color.G, Color.B)
  End Sub
 
  Public Shadows Property Color() As RMA.OpenNURBS.OnColor

@@ -101,9 +101,9 @@ Namespace RhLib.Math
             A2.Unitize()
             B2.Unitize()
 
-            Dim RootTerm As Double = OnUtil.ON_DotProduct(A2, B2)
+            Dim CosAngle As Double = OnUtil.ON_DotProduct(A2, B2)
             ' The result is in radians, from 0 for the same direction to PI for opposite ones.
-            Return Acos(RootTerm)
+            Return Acos(CosAngle)
 
         End Function
 
@@ -294,15 +294,15 @@ Namespace RhLib.Math
 
             ' This is the distance between the tips of the two vectors. For unit vectors it runs
             ' from 0 for the same direction to 2 for opposite ones.
-            Dim AltSeparation As Double = (iNormal.x - iLight.x) ^ 2 + (iNormal.y - iLight.y) ^ 2 + (iNormal.z - iLight.z) ^ 2
-            AltSeparation = System.Math.Sqrt(AltSeparation)
+            Dim Separation As Double = (iNormal.x - iLight.x) ^ 2 + (iNormal.y - iLight.y) ^ 2 + (iNormal.z - iLight.z) ^ 2
+            Separation = System.Math.Sqrt(Separation)
             ' Clipping to 0.5..1.5 caps the effect. With Strength 0.2 the factor below stays
             ' within -0.1..0.1, and a negative factor brightens the colour.
-            Clip(AltSeparation, 0.5, 1.5)
-            AltSeparation = Strength * (AltSeparation - 1)
+            Clip(Separation, 0.5, 1.5)
+            Separation = Strength * (Separation - 1)
 
             'and then do what we need to do for both.
-            iColor.SetFractionalRGB(R - (iLightColor.FractionRed * AltSeparation), G - (iLightColor.FractionGreen * AltSeparation), B - (iLightColor.FractionBlue * AltSeparation))
+            iColor.SetFractionalRGB(R - (iLightColor.FractionRed * Separation), G - (iLightColor.FractionGreen * Separation), B - (iLightColor.FractionBlue * Separation))
 
         End Sub
 
@@ -319,15 +319,15 @@ Namespace RhLib.Math
             Dim G As Double = iColor.FractionGreen
             Dim B As Double = iColor.FractionBlue
 
-            Dim AltSeparation As Double = (iNormal.x - iLight.x) ^ 2 + (iNormal.y - iLight.y) ^ 2 + (iNormal.z - iLight.z) ^ 2
-            AltSeparation = System.Math.Sqrt(AltSeparation)
-            Clip(AltSeparation, 0.5, 1.5)
+            Dim Separation As Double = (iNormal.x - iLight.x) ^ 2 + (iNormal.y - iLight.y) ^ 2 + (iNormal.z - iLight.z) ^ 2
+            Separation = System.Math.Sqrt(Separation)
+            Clip(Separation, 0.5, 1.5)
             ' As in the single-precision overload: with Strength 0.2 this factor stays within
             ' -0.1..0.1, and a negative factor brightens the colour.
-            AltSeparation = Strength * (AltSeparation - 1)
+            Separation = Strength * (Separation - 1)
 
             'and then do what we need to do for both.
-            iColor.SetFractionalRGB(R - (iLightColor.FractionRed * AltSeparation), G - (iLightColor.FractionGreen * AltSeparation), B - (iLightColor.FractionBlue * AltSeparation))
+            iColor.SetFractionalRGB(R - (iLightColor.FractionRed * Separation), G - (iLightColor.FractionGreen * Separation), B - (iLightColor.FractionBlue * Separation))
 
         End Sub
 

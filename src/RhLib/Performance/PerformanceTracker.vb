@@ -4,12 +4,12 @@ Imports System.Math
 
 Namespace RhLib.Performance
     ''' <summary>
-    ''' Times work in DateTime ticks of 100 ns. m_A holds the tick count when the current run began,
-    ''' with 0 meaning paused. m_D holds the ticks gathered over earlier runs.
+    ''' Times work in DateTime ticks of 100 ns. m_StartTicks holds the tick count when the current
+    ''' run began, with 0 meaning paused. m_Duration holds the ticks gathered over earlier runs.
     ''' </summary>
     Public Class PerformanceTracker
-        Protected m_A As Long = 0
-        Protected m_D As Long = 0
+        Protected m_StartTicks As Long = 0
+        Protected m_Duration As Long = 0
         Protected m_Tag As String
         Protected m_Delegate As DisplayTrackerDuration
 
@@ -21,7 +21,7 @@ Namespace RhLib.Performance
             ' With Start = False the tracker begins paused with zero duration, and only counts
             ' after Resume.
             If Start Then
-                m_A = System.DateTime.Now.Ticks
+                m_StartTicks = System.DateTime.Now.Ticks
             End If
         End Sub
 
@@ -37,30 +37,31 @@ Namespace RhLib.Performance
                 ' 5,000,000 stored plus 10,000,000 elapsed gives 15,000,000 ticks, which is 1500
                 ' ms.
                 If IsPaused Then
-                    Return m_D
+                    Return m_Duration
                 Else
-                    Return m_D + (DateTime.Now.Ticks - m_A)
+                    Return m_Duration + (DateTime.Now.Ticks - m_StartTicks)
                 End If
             End Get
         End Property
 
         Public ReadOnly Property IsPaused() As Boolean
             Get
-                Return (m_A = 0)
+                Return (m_StartTicks = 0)
             End Get
         End Property
 
         Public Sub Pause()
             If IsPaused Then Exit Sub
-            ' Duration must be read before m_A is cleared, or the current run would be lost.
-            m_D = Duration
-            m_A = 0
+            ' Duration must be read before m_StartTicks is cleared, or the current run would be
+            ' lost.
+            m_Duration = Duration
+            m_StartTicks = 0
 
         End Sub
 
         Public Sub [Resume]()
             If Not IsPaused Then Exit Sub
-            m_A = DateTime.Now.Ticks
+            m_StartTicks = DateTime.Now.Ticks
 
         End Sub
 
